@@ -1,0 +1,78 @@
+Imports System.Windows.Forms
+Imports System.Drawing
+Imports System.Drawing.Drawing2D
+Imports library.DPI_variables
+
+Namespace Controls
+''' <summary>
+''' Chosen by ToolStrip only when visual styles are on and v_nt62 is set.
+''' </summary>
+Friend Class ToolStripGeometricSystemRenderer
+    Inherits System.Windows.Forms.ToolStripSystemRenderer
+
+    Protected Overrides Sub OnRenderToolStripBorder(ByVal e As ToolStripRenderEventArgs)
+
+        Dim y As Integer
+
+        Try
+            ' Replaces the base border with a Menu-coloured band s2 high along the bottom and one
+            ' ScrollBar-coloured line s1 above the bottom edge. Errors are swallowed, so a failed
+            ' paint leaves the border undrawn.
+            Dim r_ = e.AffectedBounds
+            y = r_.Bottom - s1
+
+            e.Graphics.FillRectangle(SystemBrushes.Menu, r_.Left, r_.Bottom - s2, r_.Width, s2)
+            e.Graphics.DrawLine(SystemPens.ScrollBar, r_.Left, y, r_.Right, y)
+
+        Catch : Finally : y = Nothing : End Try
+
+    End Sub
+
+    Protected Overrides Sub OnRenderItemText(ByVal e As System.Windows.Forms.ToolStripItemTextRenderEventArgs)
+
+        Dim p As Boolean
+
+        Try
+
+            p = e.Item.Pressed
+
+            ' The "»" overflow text is drawn centred in font_more, with its top at s2, or at s3
+            ' while pressed. The measured Single height is rounded into the Integer rectangle.
+            If e.Text = "»" Then
+
+                Dim pg = e.Graphics,
+                    y As Integer
+
+                If p = False Then y = s2 Else y = s3
+
+                Dim sz As SizeF
+
+                Try
+
+                    sz = pg.MeasureString("»", font_more, e.TextFormat)
+                    Dim r = e.TextRectangle
+                    e.TextRectangle = New Rectangle(r.Left + s2, y, r.Width, sz.Height)
+                    e.TextFont = font_more
+                    e.TextFormat = TextFormatFlags.VerticalCenter Or TextFormatFlags.HorizontalCenter
+
+                Finally : sz = Nothing : y = Nothing : End Try
+
+                pg = Nothing
+
+            ElseIf p = True Then
+
+                ' Other pressed items drop their text by s1 so they look pushed in.
+                With e.TextRectangle
+                    e.TextRectangle = New Rectangle(.Left, .Top + s1, .Width, .Height)
+                End With
+
+            End If
+
+        Finally : p = Nothing : End Try
+
+        MyBase.OnRenderItemText(e)
+
+    End Sub
+
+End Class
+End Namespace
