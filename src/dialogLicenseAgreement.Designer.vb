@@ -38,7 +38,7 @@ Partial Class dialogLicenseAgreement
     Me.dsgrbtn.Name = "dsgrbtn"
     Me.dsgrbtn.Size = New System.Drawing.Size(67, 23)
     Me.dsgrbtn.TabIndex = 1
-    Me.dsgrbtn.Text = translation("I disagree")
+    Me.dsgrbtn.Text = get_translation("I disagree")
     '
     'lcs
     '
@@ -63,7 +63,7 @@ Partial Class dialogLicenseAgreement
     Me.ch1.Name = "ch1"
     Me.ch1.Size = New System.Drawing.Size(405, 17)
     Me.ch1.TabIndex = 2
-    Me.ch1.Text = translation("I acknowledge that I have read and accepted this license terms and agreements")
+    Me.ch1.Text = get_translation("I acknowledge that I have read and accepted this license terms and agreements")
     Me.ch1.UseVisualStyleBackColor = true
     '
     'bgn
@@ -93,7 +93,7 @@ Partial Class dialogLicenseAgreement
 	Me.Icon = My.Resources.Resources.icon
     Me.TopMost = True
     Me.StartPosition = System.Windows.Forms.FormStartPosition.CenterScreen
-    Me.Text = translation("License Agreement")
+    Me.Text = get_translation("License Agreement")
 	Me.bgn.ResumeLayout(	false)
 	Me.bgn.PerformLayout(	)
 	Me.ResumeLayout(false)

@@ -21,6 +21,7 @@ Public Class dialogLicenseAgreement
 				arrowCursor = LoadCursor(IntPtr.Zero, 32512)
 				SetCursor(arrowCursor)
 				m.Result = IntPtr.Zero
+			Catch
 			Finally
 				arrowCursor = Nothing
 			End Try
@@ -51,9 +52,9 @@ Public Class dialogLicenseAgreement
 	End Sub
 	Private Sub ch1_CheckedChanged() Handles ch1.CheckedChanged
 		If ch1.Checked = True Then
-			dsgrbtn.Text = translation("I agree")
+			dsgrbtn.Text = get_translation("I agree")
 		Else
-			dsgrbtn.Text = translation("I disagree")
+			dsgrbtn.Text = get_translation("I disagree")
 		End If
 	End Sub
 End Class

@@ -3,8 +3,8 @@ Imports GalroLix.library
 Public Class dialogUpdates
     Private sha1Provider As New Security.Cryptography.SHA1CryptoServiceProvider '// Used to generate the account tokens
 
-    Private ReadOnly usernameRegex As New Regex("[A-z0-9]{7,16}", RegexOptions.Compiled), _
-                     passwordRegex As New Regex("[A-z0-9]{8,20}", RegexOptions.Compiled)
+    Private ReadOnly usernameRegex As New Regex("^[A-Za-z0-9]{7,16}$", RegexOptions.Compiled), _
+                     passwordRegex As New Regex("^[A-Za-z0-9]{8,20}$", RegexOptions.Compiled)
 
     Private hasAccount As Boolean
 
@@ -72,6 +72,7 @@ Public Class dialogUpdates
                 SetCursor(cursor)
 
                 m.Result = IntPtr.Zero
+            Catch
             Finally
                 cursor = Nothing
             End Try
@@ -130,6 +131,7 @@ Public Class dialogUpdates
                 .save()
             End If
         End With
+        b1.Enabled = True
     End Sub
 #End Region
 
@@ -164,18 +166,18 @@ Public Class dialogUpdates
             Dim strLength As Integer = u1.TextLength
 
             If strLength = 0 Then
-                u1.Z546(get_translation("Empty username field"), get_translation("Username field can not be empty") & ".", GalroLix.Controls.TextBoxes.Z528.Z89e)
+                u1.ShowBalloonTip(get_translation("Empty username field"), get_translation("Username field can not be empty") & ".", GalroLix.Controls.TextBoxes.BalloonIcon.Error)
                 Return
             ElseIf strLength < 7 Then
-                u1.Z546(get_translation("Username is too short"), get_translation("Should be at least 7 characters long") & ".", GalroLix.Controls.TextBoxes.Z528.Z89e)
+                u1.ShowBalloonTip(get_translation("Username is too short"), get_translation("Should be at least 7 characters long") & ".", GalroLix.Controls.TextBoxes.BalloonIcon.Error)
                 Return
             Else
                 str = u1.Text
 
                 If usernameRegex.IsMatch(str) Then
-                    u1.Z557()
+                    u1.HideBalloonTip()
                 Else
-                    u1.Z546(get_translation("Incorrect username format"), get_translation("Must be between 7 and 16 alphanumeric characters") & ".", GalroLix.Controls.TextBoxes.Z528.Z89e)
+                    u1.ShowBalloonTip(get_translation("Incorrect username format"), get_translation("Must be between 7 and 16 alphanumeric characters") & ".", GalroLix.Controls.TextBoxes.BalloonIcon.Error)
                     Return
                 End If
             End If
@@ -183,25 +185,25 @@ Public Class dialogUpdates
             Dim pLength As Integer = u2.TextLength
 
             If pLength = 0 Then
-                u2.Z546(get_translation("Empty password field"), get_translation("Password field can not be empty") & ".", GalroLix.Controls.TextBoxes.Z528.Z89e)
+                u2.ShowBalloonTip(get_translation("Empty password field"), get_translation("Password field can not be empty") & ".", GalroLix.Controls.TextBoxes.BalloonIcon.Error)
                 Return
             ElseIf pLength < 8 Then
-                u2.Z546(get_translation("Password is too short"), get_translation("Should be at least 8 characters long") & ".", GalroLix.Controls.TextBoxes.Z528.Z89e)
+                u2.ShowBalloonTip(get_translation("Password is too short"), get_translation("Should be at least 8 characters long") & ".", GalroLix.Controls.TextBoxes.BalloonIcon.Error)
                 Return
             Else
                 p = u2.Text
 
                 If passwordRegex.IsMatch(p) Then
-                    u2.Z557()
+                    u2.HideBalloonTip()
                 Else
-                    u2.Z546(get_translation("Incorrect password format"), get_translation("Must be between 8 and 20 alphanumeric characters") & ".", GalroLix.Controls.TextBoxes.Z528.Z89e)
+                    u2.ShowBalloonTip(get_translation("Incorrect password format"), get_translation("Must be between 8 and 20 alphanumeric characters") & ".", GalroLix.Controls.TextBoxes.BalloonIcon.Error)
                     Return
                 End If
             End If
 
             With database
                 .drop("nidc")
-                .set("nu", "0")
+                .set("nu", 0)
                 .set("nid", HashString(GenerateToken(str) & GenerateToken(p)))
                 .save()
             End With

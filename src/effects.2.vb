@@ -6,6 +6,21 @@ Partial Module effects
     Partial Public MustInherit Class type_effect_visibility_changed_thumbnail(Of thumbnail_type As library.lib_thumbnail_DWM_basic.thumbnail_transition)
         Inherits type_effect_visibility_changed
 
+        Private thumbnails As library.ConcurrentDictionary(Of IntPtr, thumbnail_type)
+        Private muxer As library.lib_muxer_handle
+
+        ''' <summary>
+        ''' Builds the thumbnail that stands in for the window, at progress value.
+        ''' </summary>
+        Friend MustOverride Function Cast(handle As IntPtr, x As Integer, y As Integer, width As Integer, height As Integer, value As Double, opacity As Byte) As thumbnail_type
+
+        Public Sub New()
+            effects_locks(effect_type.postpone_window_visibility_events) += 1
+            effects_locks(effect_type.thumbnails) += 1
+            thumbnails = New library.ConcurrentDictionary(Of IntPtr, thumbnail_type)
+            muxer = New library.lib_muxer_handle(AddressOf muxer_changed, AddressOf muxer_finished)
+        End Sub
+
         ''' <summary>
         ''' Runs for every handle whose animation ended. Each thumbnail is popped and disposed
         ''' exactly once here, even when core no longer knows the window; the window state is
@@ -183,6 +198,16 @@ Partial Module effects
                     Try
                         If thumbnails.TryPopConcurrent(.handle, thumbnail) Then
                             thumbnail.Dispose()
+                            ' hid left the window at alpha 0 and locked on screen.
+                            .visible = True
+                            .opacity = .default_opacity
+                            If .default_opacity = 255 Then
+                                library.remove_layered(.handle)
+                            Else
+                                library.set_transparent(.handle, .opacity)
+                            End If
+                            .animations = True
+                            .lock_on_screen -= 1
                         End If
                     Finally
                         thumbnail = Nothing
@@ -221,6 +246,7 @@ Partial Module effects
 
                         If thumbnails.TryGetConcurrent(.handle, thumbnail) Then
                             If thumbnail.flag <> library.thumbnail_flag.show Then
+                                thumbnail.flag = library.thumbnail_flag.show
                                 ' Reverses toward 1.0 from the current progress; from 0.3 the
                                 ' delta is 0.7.
                                 muxer.Add(window.handle, thumbnail.value, 1.0 - thumbnail.value, library.lib_animate.curve_shape.easy_in, animation_fps_step)
@@ -283,6 +309,32 @@ Partial Module effects
         End Sub
     End Class
 #End Region
+
+    Partial Public Class effect_move_and_resize_jelly_windows
+        Private thumbnail As lib_thumbnail_DWM_basic.bendable
+    End Class
+
+    Partial Public Class effect_move_and_resize_warp
+        Private thumbnail As lib_thumbnail_DWM_basic.[static]
+
+        ''' <summary>
+        ''' A hidden copy of the window for the other side, the desktop it wraps around (the
+        ''' virtual screen) and its working area. With less than half of the window left inside,
+        ''' a release warps it across instead of sliding it back.
+        ''' </summary>
+        Private Sub update_data(ByRef window As library.window_information)
+            With window.position
+                thumbnail = New lib_thumbnail_DWM_basic.[static](window.handle, .Left, .Top, .Width, .Height)
+                limit = .Width \ 2
+            End With
+            thumbnail.opacity(0)
+            is_thumbnail_hidden = True
+            bounds = New library.Rect(SystemInformation.VirtualScreen)
+            boundsWorkarea = bounds
+            boundsWorkarea.Left = Screen.GetWorkingArea(New Point(bounds.Left, window.position.Top)).Left
+            boundsWorkarea.Right = Screen.GetWorkingArea(New Point(bounds.Right - 1, window.position.Top)).Right
+        End Sub
+    End Class
 
     Public Class effect_visibility_changed_shuffle
         Inherits type_effect_visibility_changed_thumbnail(Of library.lib_thumbnail_DWM_basic.shuffable)

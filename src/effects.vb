@@ -1,6 +1,6 @@
-Imports System.Threading, sc = System.Windows.Forms, sd = System.Drawing, sdt = System.Drawing.Text, sd2 = System.Drawing.Drawing2D, sdi = System.Drawing.Imaging, scg = System.Collections.Generic, swf = System.Windows.Forms
+﻿Imports System.Threading, sc = System.Windows.Forms, sd = System.Drawing, sdt = System.Drawing.Text, sd2 = System.Drawing.Drawing2D, sdi = System.Drawing.Imaging, scg = System.Collections.Generic, swf = System.Windows.Forms
 
-Module effects
+Partial Module effects
 
 
 #Region "effect types and their anchestor classes"
@@ -275,6 +275,7 @@ Module effects
 			AddHandler core.show, AddressOf Me.show
 			AddHandler core.hid, AddressOf Me.hid
 			AddHandler core.closed, AddressOf Me.closed
+			AddHandler core.close_canceled, AddressOf Me.close_canceled
 
 			effects_locks(effect_type.visibility) += 1
 			effects_locks(effect_type.closed) += 1
@@ -286,6 +287,7 @@ Module effects
 			RemoveHandler core.show, AddressOf Me.show
 			RemoveHandler core.hid, AddressOf Me.hid
 			RemoveHandler core.closed, AddressOf Me.closed
+			RemoveHandler core.close_canceled, AddressOf Me.close_canceled
 		End Sub
 		Public MustOverride Sub show(ByRef window As window_information, restore As Boolean)
 		Public MustOverride Sub hid(ByRef window As window_information, minimize As Boolean)
@@ -499,8 +501,7 @@ Module effects
 			effects_locks(effect_type.postpone_window_visibility_events) += 1
 			effects_locks(animation_fps_steps) += 1
 			thumbnails = New ConcurrentDictionary(Of IntPtr, lib_thumbnail.thumbnail)
-			muxer = New lib_muxer_handle(animation_time, AddressOf Me.muxer_changed, AddressOf Me.muxer_finished)
-			muxer.silent = True
+			muxer = New lib_muxer_handle(AddressOf Me.muxer_changed, AddressOf Me.muxer_finished)
 		End Sub
 		Public Overrides Sub Finalize()
 			MyBase.Finalize()
@@ -2166,7 +2167,7 @@ Module effects
 					Dim cp As CreateParams = MyBase.CreateParams
 					' The overlay passes clicks through, never takes focus, stays off the taskbar
 					' and is layered so its alpha can be animated.
-					cp.ExStyle = WS_EX_TOOLWINDOW Or WS_EX_TRANSPARENT Or WS_EX_NOACTIVATE Or WS_EX_LAYERED
+					cp.ExStyle = WindowStyleConstants.WS_EX_TOOLWINDOW Or WindowStyleConstants.WS_EX_TRANSPARENT Or WindowStyleConstants.WS_EX_NOACTIVATE Or WindowStyleConstants.WS_EX_LAYERED
 					Return cp
 				End Get
 			End Property
@@ -2279,7 +2280,7 @@ Module effects
 					If opacityCurrent <> value Then
 						' The offset may be negative. Fading from 255 to 0 gives -255, and each
 						' tick sets from + curve * offset.
-						opacityOffset = (0 + (value - opacityCurrent))
+						opacityOffset = (0 + (CInt(value) - CInt(opacityCurrent)))
 						animationProgress = 0
 						opacityTo = value
 						opacityFrom = opacityCurrent

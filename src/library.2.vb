@@ -1103,7 +1103,7 @@ Partial Module library
       ElseIf (D = False) Then
         D = True
         oD = obj
-        Return False
+        Return True
       End If
       Return False
     End Function

@@ -350,6 +350,18 @@ Partial Module library
             End Select
         End Function
         ''' <summary>
+        ''' Four Int32 in the order X, Y, Width, Height. A short read returns False.
+        ''' </summary>
+        Private Function TryImportRectangle(<[In]> ByRef fs As IO.Stream, ByRef result As Rectangle) As Boolean
+            Dim x, y, w, h As Int32
+            If stream_functions.tryReadInt32(fs, x, False) AndAlso stream_functions.tryReadInt32(fs, y, False) _
+            AndAlso stream_functions.tryReadInt32(fs, w, False) AndAlso stream_functions.tryReadInt32(fs, h, False) Then
+                result = New Rectangle(x, y, w, h)
+                Return True
+            End If
+            Return False
+        End Function
+        ''' <summary>
         ''' The string is stored as an Int32 length followed by the text, and l keeps that
         ''' length.
         ''' </summary>

@@ -13,6 +13,162 @@ Partial Module library
         Private Shared byteWhite, byteBlack As Byte
         Private Shared handleMagnifierBlack, handleMagnifierWhite As IntPtr
         Private Shared buforWhite, buforBlack As Byte()
+        Private Shared captured, capturingSynchronization As Threading.AutoResetEvent
+        Private Shared magnifiersSynchronization As Threading.ManualResetEvent
+        Private Shared initializedMagnifiers As Integer
+        Private Shared areaWhite, areaBlack As Rect
+        Private Shared magnifierPositionX, magnifierPositionY As Integer
+        Private Shared degCaptureWhite, degCaptureBlack As MagSetImageScalingCallbackSub
+        Private Shared started As Boolean
+        Private Shared thumbnailContext As Windows.Threading.Dispatcher
+        Private Shared cacheThumbnails As ConcurrentFourStack(Of XAML_thumbnail)
+        Friend Shared safe_uninitialize As New MethodInvoker(AddressOf uninitialize)
+        Private Shared ReadOnly window_position_type As Type = GetType(WindowPosition)
+        Private Const position_flags_static As Integer = &H214 'SWP_NOZORDER Or SWP_NOACTIVATE Or SWP_NOOWNERZORDER
+        Private Shared ReadOnly intptr_minus_one As New IntPtr(-1)
+        Private Const build_year As Integer = 14 'WM_GETTEXTLENGTH
+
+        <Runtime.InteropServices.DllImport("Magnification.dll")> Private Shared Function MagInitialize() As Boolean
+        End Function
+        <Runtime.InteropServices.DllImport("Magnification.dll")> Private Shared Function MagUninitialize() As Boolean
+        End Function
+        <Runtime.InteropServices.DllImport("Magnification.dll")> Private Shared Function MagSetWindowSource(ByVal hwnd As IntPtr, ByVal rect As Rect) As Boolean
+        End Function
+        <Runtime.InteropServices.DllImport("Magnification.dll")> Private Shared Function MagSetImageScalingCallback(ByVal hwnd As IntPtr, ByVal callback As MagSetImageScalingCallbackSub) As Boolean
+        End Function
+        <Runtime.InteropServices.DllImport("kernel32.dll", EntryPoint:="RtlMoveMemory")> Private Shared Sub CopyMemory(ByVal destination As Byte(), ByVal source As IntPtr, ByVal length As Integer)
+        End Sub
+        <Runtime.InteropServices.DllImport("kernel32.dll", EntryPoint:="RtlMoveMemory")> Private Shared Sub CopyMemory(ByVal destination As IntPtr, ByVal source As Byte(), ByVal length As Integer)
+        End Sub
+
+        ''' <summary>
+        ''' Starts the capture once: the WPF context, MagInitialize, the two magnifiers and
+        ''' CaptureMutex, which sets isInitialized when they and the backdrops are up. Backdrops
+        ''' and magnifiers lie to the right of the virtual screen, out of sight.
+        ''' </summary>
+        Friend Shared Sub initialize()
+            If started Then Exit Sub
+            started = True
+            If Not MagInitialize() Then
+                InitializationError()
+                Exit Sub
+            End If
+            screenWidth = Screen.PrimaryScreen.Bounds.Width
+            screenHeight = Screen.PrimaryScreen.Bounds.Height
+            areaWhite = Rect.FromRectangle(SystemInformation.VirtualScreen.Right + 8, SystemInformation.VirtualScreen.Top, screenWidth, screenHeight)
+            areaBlack = Rect.FromRectangle(areaWhite.Right + 8, areaWhite.Top, screenWidth, screenHeight)
+            magnifierPositionX = areaBlack.Right + 8
+            magnifierPositionY = areaBlack.Top
+            buforWhite = New Byte(screenWidth * screenHeight * 4 - 1) {}
+            buforBlack = New Byte(screenWidth * screenHeight * 4 - 1) {}
+            captured = New Threading.AutoResetEvent(False)
+            capturingSynchronization = New Threading.AutoResetEvent(True)
+            magnifiersSynchronization = New Threading.ManualResetEvent(False)
+            initializedMagnifiers = 0
+            degCaptureWhite = New MagSetImageScalingCallbackSub(AddressOf captureWhite)
+            degCaptureBlack = New MagSetImageScalingCallbackSub(AddressOf captureBlack)
+            initialize_context()
+            If lib_system_related.v_nt62p Then
+                Dim magnifiers As New Threading.Thread(AddressOf magnifiers_loop)
+                magnifiers.IsBackground = True
+                magnifiers.SetApartmentState(Threading.ApartmentState.STA)
+                magnifiers.Start()
+            Else
+                asynchronousMagnifierWhite = New asynchronousMagnifierWindow(True)
+                asynchronousMagnifierBlack = New asynchronousMagnifierWindow(False)
+                asynchronousMagnifierWhite.Show()
+                asynchronousMagnifierBlack.Show()
+            End If
+            Dim capture As New Threading.Thread(AddressOf CaptureMutex)
+            capture.IsBackground = True
+            capture.Start()
+        End Sub
+        ''' <summary>
+        ''' From NT 6.2 both magnifiers share one thread and its message loop.
+        ''' </summary>
+        Private Shared Sub magnifiers_loop()
+            magnifierBlack = New magnifierWindow(False)
+            magnifierBlack.Show()
+            magnifierWhite = New magnifierWindow(True)
+            Application.Run(magnifierWhite)
+        End Sub
+        ''' <summary>
+        ''' The WPF side: one dispatcher thread owns every XAML_thumbnail, bitmap and shader.
+        ''' </summary>
+        Private Shared Sub initialize_context()
+            Dim ready As New Threading.ManualResetEvent(False)
+            Dim context As New Threading.Thread(
+                Sub()
+                    thumbnailContext = Windows.Threading.Dispatcher.CurrentDispatcher
+                    ready.Set()
+                    Windows.Threading.Dispatcher.Run()
+                End Sub)
+            context.IsBackground = True
+            context.SetApartmentState(Threading.ApartmentState.STA)
+            context.Start()
+            ready.WaitOne()
+            cacheThumbnails = New ConcurrentFourStack(Of XAML_thumbnail)
+        End Sub
+        Private Shared Sub uninitialize_context()
+            thumbnailContext.InvokeShutdown()
+        End Sub
+        ''' <summary>
+        ''' Runs on the core thread through safe_uninitialize. A form that fails to close does not
+        ''' keep the rest from being torn down.
+        ''' </summary>
+        Private Shared Sub uninitialize()
+            isInitialized = False
+            started = False
+            Try
+                If backgroundWhite IsNot Nothing Then backgroundWhite.Close()
+                If backgroundBlack IsNot Nothing Then backgroundBlack.Close()
+                If magnifierBlack IsNot Nothing Then magnifierBlack.RequestClose()
+                If magnifierWhite IsNot Nothing Then magnifierWhite.RequestClose()
+                If asynchronousMagnifierBlack IsNot Nothing Then asynchronousMagnifierBlack.Close()
+                If asynchronousMagnifierWhite IsNot Nothing Then asynchronousMagnifierWhite.Close()
+            Catch
+            Finally
+                backgroundWhite = Nothing : backgroundBlack = Nothing
+                magnifierWhite = Nothing : magnifierBlack = Nothing
+                asynchronousMagnifierWhite = Nothing : asynchronousMagnifierBlack = Nothing
+                uninitialize_context()
+                MagUninitialize()
+            End Try
+        End Sub
+        ''' <summary>
+        ''' Without the capture the shader effects show and hide windows unanimated
+        ''' (checkIfCapturable refuses them); the failure is only traced.
+        ''' </summary>
+        Private Shared Sub InitializationError()
+            Trace.TraceWarning("GalroLix: window capture for shader effects failed to initialize (" & initializationStage.ToString() & ").")
+        End Sub
+        <Security.SuppressUnmanagedCodeSecurity> _
+        <Security.SecurityTreatAsSafe> _
+        Private Shared Sub captureWhite( _
+          ByVal hnd As IntPtr, _
+          ByVal srcdata As IntPtr, _
+          ByVal srcheader As MAGIMAGEHEADER, _
+          ByRef dstdata As IntPtr, _
+          ByVal dstheader As MAGIMAGEHEADER, _
+          ByVal clipped As Rect, _
+          ByVal unclipped As Rect, _
+          ByVal region As IntPtr _
+            )
+            If capturingWhite Then
+                With currentThumbnail
+                    If Not .buforInitializedWhite Then
+                        .buforInitializedWhite = True
+                        .buforLengthWhite = .height * srcheader.stride
+                        .buforLengthWhiteArray = .buforLengthWhite - 1
+                    End If
+                    CopyMemory(buforWhite, srcdata, .buforLengthWhite)
+                End With
+                capturingWhite = False
+                If Not capturingBlack Then
+                    captured.Set()
+                End If
+            End If
+        End Sub
         <Security.SuppressUnmanagedCodeSecurity> _
         <Security.SecurityTreatAsSafe> _
         Private Shared Sub captureBlack( _
@@ -105,13 +261,13 @@ Partial Module library
                             End Select
                         Next
 
-                        ' Lets the next captureThumbnail proceed; it has been blocked since the
-                        ' previous call took this event.
-                        capturingSynchronization.Set()
                         .UpdateAndShow()
                         ' The DWM thumbnails stay visible only for the span of one capture;
                         ' captureThumbnail turns them on again.
                         .ShowThumbnails = False
+                        ' Lets the next captureThumbnail proceed; it has been blocked since the
+                        ' previous call took this event. Only now is buforBlack free again.
+                        capturingSynchronization.Set()
                         .Captured()
                     End With
                 Loop
@@ -125,8 +281,8 @@ Partial Module library
         <Security.SuppressUnmanagedCodeSecurity> _
         Friend Shared Function captureThumbnail(ByRef thumbnail As thumbnail) As Boolean
             ' Only one capture is in flight at a time. CaptureMutex sets this event again after
-            ' the frame is processed.
-            If capturingSynchronization.WaitOne(-1, False) Then
+            ' the frame is processed; before initialization no frame would ever come.
+            If isInitialized AndAlso capturingSynchronization.WaitOne(-1, False) Then
                 currentThumbnail = thumbnail
                 currentThumbnail.ShowThumbnails = True
                 ' Both flags are set before the magnifier controls are resized, because the
@@ -579,6 +735,39 @@ Partial Module library
             Private degClose As MethodInvoker
             Private Delegate Sub modCreateSurface(ByVal overTaskbar As Boolean)
             Private Delegate Sub modUpdateValue(ByVal value As Double)
+            ''' <summary>
+            ''' Builds the host and shader on thumbnailContext and registers the window's two DWM
+            ''' thumbnails on the white and black backdrops, hidden until a capture shows them.
+            ''' </summary>
+            Friend Sub New(ByVal windowHandle As IntPtr, ByVal x As Integer, ByVal y As Integer, ByVal width As Integer, ByVal height As Integer, ByVal callback As callback, ByVal shader As String, ByVal extended As Boolean, ByVal overTaskbar As Boolean)
+                Me.windowHandle = windowHandle
+                Me.width = width
+                Me.height = height
+                Me.callback = callback
+                boundsInt32Rect = New Windows.Int32Rect(0, 0, width, height)
+                degCreateSurface = New modCreateSurface(AddressOf subCreateSurface)
+                degUpdateAndShowInitialized = New MethodInvoker(AddressOf subUpdateAndShowInitialized)
+                degUpdateAndShowUninitialized = New MethodInvoker(AddressOf subUpdateAndShowUninitialized)
+                degHide = New MethodInvoker(AddressOf subHide)
+                degUpdateValue = New modUpdateValue(AddressOf subUpdateValue)
+                degClose = New MethodInvoker(AddressOf subClose)
+                thumbnailContext.Invoke(degCreateSurface, overTaskbar)
+                thumbnailContext.Invoke(New Action(
+                    Sub()
+                        If extended Then Me.shader = New Shaders.WindowShaderExtended(shader, width, height) Else Me.shader = New Shaders.WindowShader(shader)
+                        XAML.SetBounds(x, y, width, height)
+                    End Sub))
+                DWM.DwmRegisterThumbnail(backgroundWhite.handle, windowHandle, thumbnailHandleWhite)
+                DWM.DwmRegisterThumbnail(backgroundBlack.handle, windowHandle, thumbnailHandleBlack)
+                With dwmp
+                    .flags = DWM.DWM_TNP_RECTDESTINATION Or DWM.DWM_TNP_OPACITY Or DWM.DWM_TNP_VISIBLE
+                    .destination = Rect.FromRectangle(0, 0, width, height)
+                    .opacity = 255
+                End With
+                DWM.DwmUpdateThumbnailProperties(thumbnailHandleWhite, dwmp)
+                DWM.DwmUpdateThumbnailProperties(thumbnailHandleBlack, dwmp)
+                initialized = True
+            End Sub
             Friend Sub UpdateValue(ByVal value As Double)
                 thumbnailContext.Invoke(degUpdateValue, value)
             End Sub

@@ -1,8 +1,70 @@
+Imports System.Runtime.InteropServices
+
 Partial Module library
     Partial Class lib_thumbnail_DWM_basic
 
+        ''' <summary>
+        ''' One DWM thumbnail of a part of the window: its handle, its resting properties, and
+        ''' whether DWM currently shows it with other properties.
+        ''' </summary>
+        Friend Structure piece
+            Friend handle As IntPtr
+            Friend properties As DWM.DWM_PROPERTIES
+            Friend changed As Boolean
+        End Structure
+
+        ''' <summary>
+        ''' Borderless, click-through, topmost window whose transparent surface only carries the DWM
+        ''' thumbnails registered on it. It lives on the thread that creates it.
+        ''' </summary>
+        Friend Class helper_window : Inherits Form
+            Protected Overrides ReadOnly Property CreateParams As CreateParams
+                Get
+                    Dim cp As CreateParams = MyBase.CreateParams
+                    cp.ExStyle = cp.ExStyle Or WindowStyleConstants.WS_EX_TOOLWINDOW Or WindowStyleConstants.WS_EX_NOACTIVATE Or WindowStyleConstants.WS_EX_TRANSPARENT
+                    Return cp
+                End Get
+            End Property
+            Protected Overrides ReadOnly Property ShowWithoutActivation As Boolean
+                Get
+                    Return True
+                End Get
+            End Property
+            Friend Sub New(x As Integer, y As Integer, width As Integer, height As Integer)
+                FormBorderStyle = Windows.Forms.FormBorderStyle.None
+                ShowInTaskbar = False
+                StartPosition = FormStartPosition.Manual
+                TopMost = True
+                BackColor = Drawing.Color.Magenta
+                TransparencyKey = BackColor
+                Bounds = New Rectangle(x, y, width, height)
+                Show()
+            End Sub
+            ''' <summary>
+            ''' Closes the window on its own thread, whichever thread asks.
+            ''' </summary>
+            Friend Sub Release()
+                BeginInvoke(New MethodInvoker(AddressOf Close))
+            End Sub
+        End Class
+
         Partial Friend MustInherit Class thumbnail
             Implements IDisposable
+
+            Friend handle As IntPtr
+            Friend was_hid As Boolean
+            Friend position As Rect
+            Friend style As Integer
+            Friend flags, color As UInteger
+            Friend alpha As Byte
+            Protected Disposed As Boolean
+            Friend values() As piece
+            Friend count, count_loop As Integer
+            Friend helper As helper_window
+
+            Protected Friend MustOverride Sub Dispose() Implements IDisposable.Dispose
+            Friend MustOverride Sub opacity(value As Double)
+            Friend MustOverride Sub set_position(x As Integer, y As Integer)
 
             ''' <summary>
             ''' With hide, the window's position, style, flags, color and alpha are captured before
@@ -31,6 +93,11 @@ Partial Module library
         End Class
         Partial Friend MustInherit Class thumbnail_transition
             Inherits thumbnail
+
+            Friend value As Double
+            Friend flag As thumbnail_flag
+
+            Friend MustOverride Sub transform(value As Double)
 
 #Region "IDisposable Support"
             ''' <summary>
@@ -96,18 +163,50 @@ Partial Module library
             ''' lands at (x, y). With a shadow_size of 8, x = 100 puts the helper at 92.
             ''' </summary>
             Friend Overrides Sub set_position(x As Integer, y As Integer)
-                helper.SetDesktopLocation(x - lib_system_related.shadow_size, y - lib_system_related.shadow_size)
+                helper.Location = New Point(x - lib_system_related.shadow_size, y - lib_system_related.shadow_size)
             End Sub
         End Class
         Partial Friend Class bendable
             Inherits thumbnail
+
+            Private Const piece_height As Integer = 8
+            Friend max_transform As Integer = 40 * lib_system_related.dpi_scale \ 100
+            Private max_transform_with_shadow As Integer
+            Private step_value As Double
+
+            ''' <summary>
+            ''' The window is cut into horizontal strips of piece_height, each its own thumbnail.
+            ''' The helper leaves max_transform_with_shadow on both sides for the bend and
+            ''' max_transform below for the stretch.
+            ''' </summary>
+            Friend Sub New(handle As IntPtr, x As Integer, y As Integer, width As Integer, height As Integer, hide As Boolean)
+                MyBase.New(handle, hide)
+                Dim shadow As Integer = lib_system_related.shadow_size
+                max_transform_with_shadow = max_transform + shadow
+                count = (height + piece_height - 1) \ piece_height
+                count_loop = count - 1
+                step_value = 1.0 / count
+                values = New piece(count_loop) {}
+                helper = New helper_window(x - max_transform_with_shadow, y - shadow, width + (max_transform_with_shadow << 1), height + lib_system_related.shadow_size_double + max_transform)
+                For i As Integer = 0 To count_loop
+                    With values(i).properties
+                        .flags = DWM.DWM_TNP_RECTDESTINATION Or DWM.DWM_TNP_RECTSOURCE Or DWM.DWM_TNP_OPACITY Or DWM.DWM_TNP_VISIBLE
+                        .source = Rect.FromRectangle(0, i * piece_height, width, piece_height)
+                        .destination = Rect.FromRectangle(max_transform_with_shadow, shadow + i * piece_height, width, piece_height)
+                        .opacity = If(hide, alpha, CByte(255))
+                        .visible = True
+                    End With
+                    DWM.DwmRegisterThumbnail(helper.Handle, handle, values(i).handle)
+                    DWM.DwmUpdateThumbnailProperties(values(i).handle, values(i).properties)
+                Next
+            End Sub
 
             ''' <summary>
             ''' Horizontally the margin is max_transform_with_shadow instead of the shadow alone;
             ''' vertically it is only the shadow.
             ''' </summary>
             Friend Overrides Sub set_position(x As Integer, y As Integer)
-                helper.SetDesktopLocation(x - max_transform_with_shadow, y - lib_system_related.shadow_size)
+                helper.Location = New Point(x - max_transform_with_shadow, y - lib_system_related.shadow_size)
             End Sub
 
             <Security.SecurityTreatAsSafe(), Security.SuppressUnmanagedCodeSecurity()>
@@ -330,8 +429,25 @@ Partial Module library
         Partial Friend Class [static]
             Inherits thumbnail
 
+            Friend dwmp As DWM.DWM_PROPERTIES
+            Friend thumbnail_handle As IntPtr
+
+            ''' <summary>
+            ''' One thumbnail of the whole window; the window itself is left as it is.
+            ''' </summary>
+            Friend Sub New(handle As IntPtr, x As Integer, y As Integer, width As Integer, height As Integer)
+                MyBase.New(handle, False)
+                Dim shadow As Integer = lib_system_related.shadow_size
+                helper = New helper_window(x - shadow, y - shadow, width + lib_system_related.shadow_size_double, height + lib_system_related.shadow_size_double)
+                DWM.DwmRegisterThumbnail(helper.Handle, handle, thumbnail_handle)
+                dwmp.flags = DWM.DWM_TNP_RECTDESTINATION Or DWM.DWM_TNP_VISIBLE
+                dwmp.destination = Rect.FromRectangle(shadow, shadow, width, height)
+                dwmp.visible = True
+                DWM.DwmUpdateThumbnailProperties(thumbnail_handle, dwmp)
+            End Sub
+
             Friend Overrides Sub set_position(x As Integer, y As Integer)
-                helper.SetDesktopLocation(x - lib_system_related.shadow_size, y - lib_system_related.shadow_size)
+                helper.Location = New Point(x - lib_system_related.shadow_size, y - lib_system_related.shadow_size)
             End Sub
 
             Friend Overrides Sub opacity(value As Double)
@@ -380,6 +496,38 @@ Partial Module library
         Partial Friend Class shuffable
             Inherits thumbnail_transition
 
+            Private Const particle_size As Integer = 64
+            Private Shared particle_size_without_shadow As Integer
+            Private x, y As Integer
+
+            ''' <summary>
+            ''' The window is cut into squares of particle_size; (x, y) is where they gather, the
+            ''' middle of the window in helper coordinates.
+            ''' </summary>
+            Friend Sub New(handle As IntPtr, x As Integer, y As Integer, width As Integer, height As Integer, value As Double, opacity As Byte)
+                MyBase.New(handle)
+                alpha = opacity
+                Dim shadow As Integer = lib_system_related.shadow_size
+                Dim columns As Integer = (width + particle_size - 1) \ particle_size
+                count = columns * ((height + particle_size - 1) \ particle_size)
+                count_loop = count - 1
+                values = New piece(count_loop) {}
+                Me.x = shadow + (width - particle_size) \ 2
+                Me.y = shadow + (height - particle_size) \ 2
+                helper = New helper_window(x - shadow, y - shadow, columns * particle_size + lib_system_related.shadow_size_double, (count \ columns) * particle_size + lib_system_related.shadow_size_double)
+                For i As Integer = 0 To count_loop
+                    With values(i).properties
+                        .flags = DWM.DWM_TNP_RECTDESTINATION Or DWM.DWM_TNP_RECTSOURCE Or DWM.DWM_TNP_OPACITY Or DWM.DWM_TNP_VISIBLE
+                        .source = Rect.FromRectangle((i Mod columns) * particle_size, (i \ columns) * particle_size, particle_size, particle_size)
+                        .destination = .source
+                        .destination.Offset(shadow, shadow)
+                        .visible = True
+                    End With
+                    DWM.DwmRegisterThumbnail(helper.Handle, handle, values(i).handle)
+                Next
+                transform(value)
+            End Sub
+
             ''' <summary>
             ''' Computed once per type, before any instance exists.
             ''' </summary>
@@ -417,5 +565,111 @@ Partial Module library
                 val = Nothing
             End Sub
         End Class
+    End Class
+
+    ''' <summary>
+    ''' A window's bounds, extended style and layered attributes as they are now. A window that is
+    ''' not layered, or has no alpha of its own, reports alpha 255.
+    ''' </summary>
+    Friend Class awh_class_window : Implements IDisposable
+        Friend handle As IntPtr
+        Friend position As Rect
+        Friend style As Integer
+        Friend flags, color As UInteger
+        Friend alpha As Byte
+        Friend Sub New(handle As IntPtr)
+            Me.handle = handle
+            GetWindowRect(handle, position)
+            style = GetWindowLong(handle, GetWindowLong_Parameters.GWL_EXSTYLE)
+            If Not GetLayeredWindowAttributes(handle, color, alpha, flags) OrElse (flags And lib_windows.LWA_ALPHA) = 0 Then alpha = 255
+        End Sub
+        Friend Sub Dispose() Implements IDisposable.Dispose
+        End Sub
+    End Class
+
+    ''' <summary>
+    ''' Desktop Window Manager (dwmapi). Outside Windows every call throws DllNotFoundException.
+    ''' </summary>
+    Friend Class DWM
+        Friend Const DWM_TNP_RECTDESTINATION As Integer = &H1
+        Friend Const DWM_TNP_RECTSOURCE As Integer = &H2
+        Friend Const DWM_TNP_OPACITY As Integer = &H4
+        Friend Const DWM_TNP_VISIBLE As Integer = &H8
+        Private Const DWMWA_TRANSITIONS_FORCEDISABLED As Integer = 3
+
+        ''' <summary>
+        ''' DWM_THUMBNAIL_PROPERTIES; Boolean marshals as the 4-byte BOOL.
+        ''' </summary>
+        <StructLayout(LayoutKind.Sequential)> Friend Structure DWM_PROPERTIES
+            Friend flags As Integer
+            Friend destination As Rect
+            Friend source As Rect
+            Friend opacity As Byte
+            Friend visible As Boolean
+            Friend client_area_only As Boolean
+        End Structure
+
+        <StructLayout(LayoutKind.Sequential)> Private Structure DWM_BLURBEHIND
+            Friend flags As Integer
+            Friend enable As Boolean
+            Friend region As IntPtr
+            Friend transition_on_maximized As Boolean
+        End Structure
+
+        <DllImport("dwmapi.dll")> Friend Shared Function DwmRegisterThumbnail(ByVal destination As IntPtr, ByVal source As IntPtr, ByRef thumbnail As IntPtr) As Integer
+        End Function
+        <DllImport("dwmapi.dll")> Friend Shared Function DwmUnregisterThumbnail(ByVal thumbnail As IntPtr) As Integer
+        End Function
+        <DllImport("dwmapi.dll")> Friend Shared Function DwmUpdateThumbnailProperties(ByVal thumbnail As IntPtr, ByRef properties As DWM_PROPERTIES) As Integer
+        End Function
+        <DllImport("dwmapi.dll")> Friend Shared Function DwmGetColorizationColor(ByRef color As UInteger, ByRef opaque_blend As Boolean) As Integer
+        End Function
+        <DllImport("dwmapi.dll")> Private Shared Function DwmIsCompositionEnabled(ByRef enabled As Boolean) As Integer
+        End Function
+        <DllImport("dwmapi.dll")> Private Shared Function DwmGetWindowAttribute(ByVal hWnd As IntPtr, ByVal attribute As Integer, ByRef value As Integer, ByVal size As Integer) As Integer
+        End Function
+        <DllImport("dwmapi.dll")> Private Shared Function DwmSetWindowAttribute(ByVal hWnd As IntPtr, ByVal attribute As Integer, ByRef value As Integer, ByVal size As Integer) As Integer
+        End Function
+        <DllImport("dwmapi.dll")> Private Shared Function DwmEnableBlurBehindWindow(ByVal hWnd As IntPtr, ByRef blur As DWM_BLURBEHIND) As Integer
+        End Function
+
+        Friend Shared Sub check(ByRef is_dwm As Boolean)
+            DwmIsCompositionEnabled(is_dwm)
+        End Sub
+        ''' <summary>
+        ''' Thumbnails need desktop composition, which the caller may only have assumed.
+        ''' </summary>
+        Friend Shared Function is_thumbnails() As Boolean
+            Dim enabled As Boolean
+            check(enabled)
+            Return enabled
+        End Function
+        Friend Shared Function DwmGetColorization() As Color
+            Dim color As UInteger, opaque_blend As Boolean
+            DwmGetColorizationColor(color, opaque_blend)
+            Return lib_color.fromUARGB(color)
+        End Function
+        ''' <summary>
+        ''' True unless DWM transitions are forced off for the window; a failed query counts as on.
+        ''' </summary>
+        Friend Shared Function Animations(ByVal hWnd As IntPtr) As Boolean
+            Dim disabled As Integer
+            Return DwmGetWindowAttribute(hWnd, DWMWA_TRANSITIONS_FORCEDISABLED, disabled, 4) <> 0 OrElse disabled = 0
+        End Function
+        Friend Shared Sub Animations(ByVal hWnd As IntPtr, ByVal value As Boolean)
+            Dim disabled As Integer = If(value, 0, 1)
+            DwmSetWindowAttribute(hWnd, DWMWA_TRANSITIONS_FORCEDISABLED, disabled, 4)
+        End Sub
+        ''' <summary>
+        ''' Turns glass blur behind the whole window on (cast) or off (uncast).
+        ''' </summary>
+        Friend Shared Sub cast(ByVal hWnd As IntPtr)
+            Dim blur As New DWM_BLURBEHIND With {.flags = 1, .enable = True}
+            DwmEnableBlurBehindWindow(hWnd, blur)
+        End Sub
+        Friend Shared Sub uncast(ByVal hWnd As IntPtr)
+            Dim blur As New DWM_BLURBEHIND With {.flags = 1}
+            DwmEnableBlurBehindWindow(hWnd, blur)
+        End Sub
     End Class
 End Module

@@ -84,6 +84,28 @@ Partial Module library
         Return value
     End Function
     ''' <summary>
+    ''' The key a text is stored under: the text with its white space trimmed and runs of it
+    ''' folded into one space, so the same text always gives the same key.
+    ''' </summary>
+    Friend Function nshsP4(ByVal value As String) As String
+        Return String.Join(" ", value.Split(DirectCast(Nothing, Char()), StringSplitOptions.RemoveEmptyEntries))
+    End Function
+    ''' <summary>
+    ''' Reads a language file, a root element holding one element per text:
+    ''' &lt;text source="English text"&gt;translated text&lt;/text&gt;. Keys are nshsP4(source);
+    ''' the first translation of a text is kept.
+    ''' </summary>
+    Friend Function pattern_data_process(ByVal content As String) As Dictionary(Of String, String)
+        Dim document As New XmlDocument()
+        Dim parsed As New Dictionary(Of String, String)
+        document.LoadXml(content)
+        For Each entry As XmlElement In document.DocumentElement.SelectNodes("*[@source]")
+            Dim key As String = nshsP4(entry.GetAttribute("source"))
+            If Not parsed.ContainsKey(key) Then parsed.Add(key, entry.InnerText)
+        Next
+        Return parsed
+    End Function
+    ''' <summary>
     ''' Returns False without touching the database when the user answers No. An empty or Nothing
     ''' value removes "lang", so the next load_translation falls back to the current culture. The
     ''' new language is only read by load_translation, hence the restart message.
@@ -484,8 +506,7 @@ Partial Module library
             i = compare_with.Left
             If i < Left Then
                 If compare_with.Right < Left Then Return False
-            ElseIf i <= Right AndAlso compare_with.Right < Right _
-                AndAlso compare_with.Left < Left Then
+            ElseIf i > Right Then
                 Return False
             End If
             i = compare_with.Top

@@ -9,8 +9,11 @@ Public Class windowLicense
 
         If m.Msg = WM_SETCURSOR Then
             Const IDC_ARROW As Integer = 32512
+            Try
             Dim cur As IntPtr = library.LoadCursor(IntPtr.Zero, IDC_ARROW)
             library.SetCursor(cur)
+            Catch
+            End Try
             m.Result = IntPtr.Zero
             ' Skipping MyBase.WndProc stops the default handler from resetting the cursor.
             Return

@@ -103,7 +103,7 @@ Partial Public Class windowSettings
 
                         ne4.Visible = True
 
-                        gp2.Counter = 5
+                        gp2.Counter = 4
                         ' Headers count usable effects. Without DWM, fp3 keeps only close puff
                         ' (rb10), hence 1, and the start-menu group keeps none.
                         gp3.Counter = 1

@@ -1,7 +1,6 @@
 Imports System.Windows.Forms
 Imports System.Drawing
 Imports System.Drawing.Drawing2D
-Imports library.DPI_variables
 
 Namespace Controls
 Partial Friend Class InPlaceNotify
@@ -93,6 +92,22 @@ Partial Friend Class InPlaceNotify
 
     Private rxi As Rectangle
 
+    ''' <summary>
+    ''' Builds the icon of the current style at s16 and centres clip on it inside the left padding.
+    ''' </summary>
+    Private Sub Regen()
+        Dim size As Integer = DPI_variables.s16
+        Dim source As Image
+        If display_style = styles.Error Then
+            source = If(lib_system_related.is_dpi_scaled, My.Resources.icon_error_64, My.Resources.icon_error_16)
+        Else
+            source = If(lib_system_related.is_dpi_scaled, My.Resources.icon_exclamation_64, My.Resources.icon_exclamation_16)
+        End If
+        clip = New Rectangle((DPI_variables.s21 - size) \ 2, (Height - size) \ 2, size, size)
+        image = lib_DPI_variables.Resize(source, size, size)
+        source.Dispose()
+    End Sub
+
 
     Public Sub New()
 
@@ -103,7 +118,7 @@ Partial Friend Class InPlaceNotify
 
         TextAlign = ContentAlignment.MiddleLeft
         ' The s21 left padding leaves room before the text.
-        Padding = New Padding(s21, 0, 0, 0)
+        Padding = New Padding(DPI_variables.s21, 0, 0, 0)
 
     End Sub
 

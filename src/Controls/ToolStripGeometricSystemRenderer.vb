@@ -1,7 +1,6 @@
 Imports System.Windows.Forms
 Imports System.Drawing
 Imports System.Drawing.Drawing2D
-Imports library.DPI_variables
 
 Namespace Controls
 ''' <summary>
@@ -19,9 +18,9 @@ Friend Class ToolStripGeometricSystemRenderer
             ' ScrollBar-coloured line s1 above the bottom edge. Errors are swallowed, so a failed
             ' paint leaves the border undrawn.
             Dim r_ = e.AffectedBounds
-            y = r_.Bottom - s1
+            y = r_.Bottom - DPI_variables.s1
 
-            e.Graphics.FillRectangle(SystemBrushes.Menu, r_.Left, r_.Bottom - s2, r_.Width, s2)
+            e.Graphics.FillRectangle(SystemBrushes.Menu, r_.Left, r_.Bottom - DPI_variables.s2, r_.Width, DPI_variables.s2)
             e.Graphics.DrawLine(SystemPens.ScrollBar, r_.Left, y, r_.Right, y)
 
         Catch : Finally : y = Nothing : End Try
@@ -43,16 +42,16 @@ Friend Class ToolStripGeometricSystemRenderer
                 Dim pg = e.Graphics,
                     y As Integer
 
-                If p = False Then y = s2 Else y = s3
+                If p = False Then y = DPI_variables.s2 Else y = DPI_variables.s3
 
                 Dim sz As SizeF
 
                 Try
 
-                    sz = pg.MeasureString("»", font_more, e.TextFormat)
+                    sz = pg.MeasureString("»", DPI_variables.font_more, e.TextFormat)
                     Dim r = e.TextRectangle
-                    e.TextRectangle = New Rectangle(r.Left + s2, y, r.Width, sz.Height)
-                    e.TextFont = font_more
+                    e.TextRectangle = New Rectangle(r.Left + DPI_variables.s2, y, r.Width, sz.Height)
+                    e.TextFont = DPI_variables.font_more
                     e.TextFormat = TextFormatFlags.VerticalCenter Or TextFormatFlags.HorizontalCenter
 
                 Finally : sz = Nothing : y = Nothing : End Try
@@ -63,7 +62,7 @@ Friend Class ToolStripGeometricSystemRenderer
 
                 ' Other pressed items drop their text by s1 so they look pushed in.
                 With e.TextRectangle
-                    e.TextRectangle = New Rectangle(.Left, .Top + s1, .Width, .Height)
+                    e.TextRectangle = New Rectangle(.Left, .Top + DPI_variables.s1, .Width, .Height)
                 End With
 
             End If

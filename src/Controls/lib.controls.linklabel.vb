@@ -15,6 +15,7 @@ Friend Class LinkLabel
                 hCursor = library.LoadCursor(IntPtr.Zero, 32649)
                 library.SetCursor(hCursor)
                 m.Result = IntPtr.Zero
+            Catch
             Finally
                 hCursor = Nothing
             End Try

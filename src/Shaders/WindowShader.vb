@@ -6,6 +6,7 @@ Namespace Shaders
     ''' <summary>
     ''' Effect whose pixel shader is loaded by name. Input feeds sampler register s0 and Value feeds
     ''' constant register c0.
+    ''' Each .ps resource here is ps_2_0 bytecode assembled from the .asm file of the same name.
     ''' </summary>
     Class WindowShader : Inherits ShaderEffect
 

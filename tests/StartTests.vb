@@ -1,0 +1,92 @@
+Public Class StartTests
+    <Fact>
+    Public Sub Without_agreement_the_program_ends_and_stores_nothing()
+        Assert.False(start_fresh(Sub(dialog) dialog.Close()))
+        Assert.False(IO.File.Exists(paths_application_directory & "lib_database.dat"))
+        Assert.False(start_again(Sub(dialog)
+                                     dialog.ch1.Checked = False
+                                     dialog.dsgrbtn.PerformClick()
+                                 End Sub))
+    End Sub
+
+    <Fact>
+    Public Sub An_agreement_once_stored_skips_the_dialog()
+        Assert.True(start_fresh())
+        database.Dispose()
+        Assert.True(start_again(Sub(dialog) dialog.Close()))
+    End Sub
+
+    <Fact>
+    Public Sub Settings_saves_a_changed_choice_that_survives_a_restart()
+        Assert.True(start_fresh())
+        sharedContext.open_settings()
+        Dim settings As windowSettings = Application.OpenForms.OfType(Of windowSettings)().Single()
+        settings.cb5.Checked = True
+        pump(Function() stored_effects() IsNot Nothing AndAlso settings.pn1.Enabled)
+        settings.Close()
+        database.Dispose()
+        Assert.True(start_again(AddressOf agree))
+        Assert.Equal({effects_available.being_activated_bounce}, stored_effects())
+        sharedContext.open_settings()
+        Assert.True(Application.OpenForms.OfType(Of windowSettings)().Single().cb5.Checked)
+        Application.OpenForms.OfType(Of windowSettings)().Single().Close()
+    End Sub
+
+    <Fact>
+    Public Sub A_second_launch_opens_settings_once()
+        Assert.True(start_fresh())
+        Dim next_instance = GetType(ApplicationServices.WindowsFormsApplicationBase).GetMethod("OnStartupNextInstance", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+        next_instance.Invoke(My.MyProject.Application, {New ApplicationServices.StartupNextInstanceEventArgs(New ObjectModel.ReadOnlyCollection(Of String)({}), True)})
+        next_instance.Invoke(My.MyProject.Application, {New ApplicationServices.StartupNextInstanceEventArgs(New ObjectModel.ReadOnlyCollection(Of String)({}), True)})
+        Assert.Single(Application.OpenForms.OfType(Of windowSettings)())
+        Application.OpenForms.OfType(Of windowSettings)().Single().Close()
+    End Sub
+End Class
+
+Public Class UpdateOptionsTests
+    Private Function apply(ByVal choose As Action(Of dialogUpdates)) As DialogResult
+        Using dialog As New dialogUpdates
+            dialog.Show()
+            choose(dialog)
+            dialog.b1.PerformClick()
+            Return dialog.DialogResult
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub Each_mode_is_stored()
+        Assert.True(start_fresh())
+        Assert.Equal(DialogResult.OK, apply(Sub(dialog) dialog.rb3.Checked = True))
+        Assert.Equal(368, database.get("nu", 0))
+        Assert.Equal(DialogResult.OK, apply(Sub(dialog) dialog.rb2.Checked = True))
+        Assert.Equal(0, database.get("nu", -1))
+        Assert.Equal(DialogResult.OK, apply(Sub(dialog)
+                                                dialog.rb1.Checked = True
+                                                dialog.u1.Text = "username1"
+                                                dialog.u2.Text = "password12"
+                                            End Sub))
+        Assert.Equal(40, database.get("nid", "").Length)
+        ' With an account, notify keeps it aside under "nidc" and automatic takes it back.
+        Assert.Equal(DialogResult.OK, apply(Sub(dialog) dialog.rb2.Checked = True))
+        Assert.True(database.contains("nidc") AndAlso Not database.contains("nid"))
+        Assert.Equal(DialogResult.OK, apply(Sub(dialog) dialog.rb1.Checked = True))
+        Assert.True(database.contains("nid") AndAlso Not database.contains("nidc"))
+    End Sub
+
+    <Theory>
+    <InlineData("", "password12")>
+    <InlineData("user", "password12")>
+    <InlineData("user_name!", "password12")>
+    <InlineData("username1", "")>
+    <InlineData("username1", "pass")>
+    <InlineData("username1", "password 12")>
+    Public Sub Bad_account_fields_are_refused(ByVal user As String, ByVal password As String)
+        Assert.True(start_fresh())
+        Assert.Equal(DialogResult.None, apply(Sub(dialog)
+                                                  dialog.rb1.Checked = True
+                                                  dialog.u1.Text = user
+                                                  dialog.u2.Text = password
+                                              End Sub))
+        Assert.False(database.contains("nid"))
+    End Sub
+End Class
