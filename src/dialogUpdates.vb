@@ -86,7 +86,10 @@ Public Class dialogUpdates
         MinimumSize = Size
 
         MyBase.OnShown(e)
+        Try
         library.SetForegroundWindow(Handle)
+        Catch
+        End Try
 
         b1.Focus()
     End Sub

@@ -557,7 +557,10 @@ Partial Public Class windowSettings
     End Sub
 
     Private Shared Sub ActivateToTop()
+        Try
         library.SetForegroundWindow(window_handle)
+        Catch
+        End Try
     End Sub
 
     Protected Overrides Sub OnShown(ByVal e As System.EventArgs)

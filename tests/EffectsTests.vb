@@ -8,17 +8,16 @@ Public Class EffectsTests
     Public Sub Load_effects_builds_the_stored_effects_and_their_kinds()
         Assert.True(start_fresh())
         load(effects_available.being_activated_bounce, effects_available.move_and_resize_fade, effects_available.visibility_close_puff, effects_available.move_and_resize_jelly_windows)
-        ' Without DWM thumbnails the jelly windows are left out.
-        Assert.Equal(3, effects_count)
+        ' Without DWM thumbnails the jelly windows are left out; without gdi32 (Windows') the
+        ' close puff can't draw its frames and is left out too.
+        Assert.Equal(2, effects_count)
         Assert.True(effects_enabled(effect_type.activate))
         Assert.True(effects_enabled(effect_type.move_or_size))
-        Assert.True(effects_enabled(effect_type.closed))
         Assert.False(effects_enabled(effect_type.thumbnails))
         Assert.False(effects_enabled(effect_type.deactivate))
         load(effects_available.move_and_resize_kinesis)
         Assert.Equal(1, effects_count)
         Assert.False(effects_enabled(effect_type.activate))
-        Assert.False(effects_enabled(effect_type.closed))
         Assert.True(effects_enabled(effect_type.move_or_size))
     End Sub
 

@@ -36,8 +36,8 @@ Public Class StartTests
     Public Sub A_second_launch_opens_settings_once()
         Assert.True(start_fresh())
         Dim next_instance = GetType(ApplicationServices.WindowsFormsApplicationBase).GetMethod("OnStartupNextInstance", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
-        next_instance.Invoke(My.MyProject.Application, {New ApplicationServices.StartupNextInstanceEventArgs(New ObjectModel.ReadOnlyCollection(Of String)({}), True)})
-        next_instance.Invoke(My.MyProject.Application, {New ApplicationServices.StartupNextInstanceEventArgs(New ObjectModel.ReadOnlyCollection(Of String)({}), True)})
+        next_instance.Invoke(GalroLix.My.MyProject.Application, {New ApplicationServices.StartupNextInstanceEventArgs(New ObjectModel.ReadOnlyCollection(Of String)({}), True)})
+        next_instance.Invoke(GalroLix.My.MyProject.Application, {New ApplicationServices.StartupNextInstanceEventArgs(New ObjectModel.ReadOnlyCollection(Of String)({}), True)})
         Assert.Single(Application.OpenForms.OfType(Of windowSettings)())
         Application.OpenForms.OfType(Of windowSettings)().Single().Close()
     End Sub
