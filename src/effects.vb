@@ -422,6 +422,7 @@ Partial Module effects
 		Private callback As New lib_thumbnail.callback(AddressOf captured_thumbnail)
 
 		Public Overrides Sub open_start_menu()
+			If Not lib_thumbnail.isInitialized Then Exit Sub
 			lock_animation.Reset()
 			lock_values.WaitOne(-1, False)
 			GetWindowRect(lib_handles.start_menu, position)
@@ -1904,7 +1905,7 @@ Partial Module effects
 								End If
 							End With
 						End If
-						default_opacity = Math.Round(window.opacity / &HFF)
+						default_opacity = window.opacity / &HFF
 						update_data(window)
 					End If
 				End If

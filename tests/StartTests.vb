@@ -90,3 +90,33 @@ Public Class UpdateOptionsTests
         Assert.False(database.contains("nid"))
     End Sub
 End Class
+
+Public Class TrayMenuTests
+    Private Function menu_item(ByVal index As Integer) As MenuItem
+        Dim menu = DirectCast(GetType(core).GetField("menu", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(sharedContext), ContextMenu)
+        Return menu.MenuItems(index)
+    End Function
+
+    <Fact>
+    Public Sub License_shows_the_license_text()
+        Assert.True(start_fresh())
+        DirectCast(sharedContext, Form).Show()
+        menu_item(1).PerformClick()
+        Dim license As windowLicense = Application.OpenForms.OfType(Of windowLicense)().Single()
+        Assert.Equal(GalroLix.My.Resources.license, license.lcs.Text)
+        sharedContext.Close()
+        Assert.Empty(Application.OpenForms)
+    End Sub
+
+    <Fact>
+    Public Sub Exit_writes_a_pending_save()
+        Assert.True(start_fresh())
+        DirectCast(sharedContext, Form).Show()
+        menu_item(0).PerformClick()
+        Assert.Single(Application.OpenForms.OfType(Of windowSettings)())
+        database.set("nu", 368)
+        database.save()
+        menu_item(2).PerformClick()
+        Assert.Equal(368, New lib_database("lib_database").get("nu", 0))
+    End Sub
+End Class
