@@ -105,8 +105,6 @@ Partial Module library
     End Function
     <DllImport("user32.dll")> Friend Function GetWindowThreadProcessId(ByVal hWnd As IntPtr, ByRef lpdwProcessId As UInt32) As UInt32
     End Function
-    <DllImport("user32.dll")> Friend Function GetAncestor(ByVal hWnd As IntPtr, ByVal gaFlags As Integer) As IntPtr
-    End Function
     <DllImport("gdi32.dll")> Friend Function CreateCompatibleDC(ByVal hdc As IntPtr) As IntPtr
     End Function
     <DllImport("gdi32.dll")> Friend Function SelectObject(ByVal hdc As IntPtr, ByVal hgdiobj As IntPtr) As IntPtr

@@ -59,6 +59,10 @@ Public Class LibraryTests
             Assert.True(cache.Push(item))
         Next
         Assert.False(cache.Push("e"))
+        Dim popped As String = Nothing
+        Assert.True(cache.TryPopConcurrent(popped, 0))
+        Assert.Equal("a", popped)
+        Assert.True(cache.Push("e"))
     End Sub
 End Class
 

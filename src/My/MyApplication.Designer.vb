@@ -13,7 +13,7 @@ Namespace My
         
         <Global.System.Diagnostics.DebuggerStepThroughAttribute()>  _
         Protected Overrides Sub OnCreateMainForm()
-            Me.MainForm = Global.GalroLix.core
+            Me.MainForm = Global.GalroLix.My.MyProject.Forms.core
         End Sub
     End Class
 End Namespace
