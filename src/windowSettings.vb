@@ -643,7 +643,7 @@ Partial Public Class windowSettings
     End Sub
 
     Private Sub b_help_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles b_help.Click
-        Process.Start("http://help.example/Projects/Visuals/Help/") 'Starts browser with given address
+        library.run_process("http://help.example/Projects/Visuals/Help/", Nothing) 'Starts browser with given address
     End Sub
 
     Private Sub b_more_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles b_more.Click
