@@ -2168,7 +2168,7 @@ Partial Module effects
 					Dim cp As CreateParams = MyBase.CreateParams
 					' The overlay passes clicks through, never takes focus, stays off the taskbar
 					' and is layered so its alpha can be animated.
-					cp.ExStyle = WindowStyleConstants.WS_EX_TOOLWINDOW Or WindowStyleConstants.WS_EX_TRANSPARENT Or WindowStyleConstants.WS_EX_NOACTIVATE Or WindowStyleConstants.WS_EX_LAYERED
+					cp.ExStyle = style_flag.background Or style_flag.clickthrough Or style_flag.noactivate Or style_flag.transparent
 					Return cp
 				End Get
 			End Property

@@ -21,7 +21,7 @@ Partial Module library
             Protected Overrides ReadOnly Property CreateParams As CreateParams
                 Get
                     Dim cp As CreateParams = MyBase.CreateParams
-                    cp.ExStyle = cp.ExStyle Or WindowStyleConstants.WS_EX_TOOLWINDOW Or WindowStyleConstants.WS_EX_NOACTIVATE Or WindowStyleConstants.WS_EX_TRANSPARENT
+                    cp.ExStyle = cp.ExStyle Or style_flag.background Or style_flag.noactivate Or style_flag.clickthrough
                     Return cp
                 End Get
             End Property
@@ -580,7 +580,7 @@ Partial Module library
         Friend Sub New(handle As IntPtr)
             Me.handle = handle
             GetWindowRect(handle, position)
-            style = GetWindowLong(handle, GetWindowLong_Parameters.GWL_EXSTYLE)
+            style = GetWindowLong(handle, gwl.exstyle)
             If Not GetLayeredWindowAttributes(handle, color, alpha, flags) OrElse (flags And lib_windows.LWA_ALPHA) = 0 Then alpha = 255
         End Sub
         Friend Sub Dispose() Implements IDisposable.Dispose

@@ -47,17 +47,6 @@ Partial Module library
         Friend Const LWA_ALPHA As UInt32 = 2UI
     End Class
 
-    Public Enum GetWindowLong_Parameters As Integer
-        GWL_STYLE = -16
-        GWL_EXSTYLE = -20
-    End Enum
-
-    Public Enum WindowStyleConstants As Integer
-        WS_EX_TRANSPARENT = &H20
-        WS_EX_TOOLWINDOW = &H80
-        WS_EX_LAYERED = &H80000
-        WS_EX_NOACTIVATE = &H8000000
-    End Enum
 #End Region
 
 #Region "user32, gdi32, uxtheme"
@@ -133,11 +122,11 @@ Partial Module library
     End Sub
 
     Friend Sub set_layered(ByVal handle As IntPtr)
-        SetWindowLong(handle, GetWindowLong_Parameters.GWL_EXSTYLE, GetWindowLong(handle, GetWindowLong_Parameters.GWL_EXSTYLE) Or WindowStyleConstants.WS_EX_LAYERED)
+        SetWindowLong(handle, gwl.exstyle, GetWindowLong(handle, gwl.exstyle) Or style_flag.transparent)
     End Sub
 
     Friend Sub remove_layered(ByVal handle As IntPtr)
-        SetWindowLong(handle, GetWindowLong_Parameters.GWL_EXSTYLE, GetWindowLong(handle, GetWindowLong_Parameters.GWL_EXSTYLE) And Not WindowStyleConstants.WS_EX_LAYERED)
+        SetWindowLong(handle, gwl.exstyle, GetWindowLong(handle, gwl.exstyle) And Not style_flag.transparent)
     End Sub
 
     Friend Sub set_transparent(ByVal handle As IntPtr, ByVal opacity As Byte)
@@ -149,7 +138,7 @@ Partial Module library
     ''' </summary>
     Friend Function is_transparent(ByVal handle As IntPtr) As Byte
         Dim key, flags As UInt32, alpha As Byte
-        If (GetWindowLong(handle, GetWindowLong_Parameters.GWL_EXSTYLE) And WindowStyleConstants.WS_EX_LAYERED) = 0 Then Return 255
+        If (GetWindowLong(handle, gwl.exstyle) And style_flag.transparent) = 0 Then Return 255
         If GetLayeredWindowAttributes(handle, key, alpha, flags) AndAlso (flags And lib_windows.LWA_ALPHA) <> 0 Then Return alpha
         Return 255
     End Function

@@ -110,7 +110,7 @@ Partial Public Class XAML_thumbnail
                 handle = source.Handle
 
                 'Apply extended window style WS_EX_TOOLWINDOW --- NOT MUCH TO DO THIS-side
-                library.SetWindowLong(handle, library.GetWindowLong_Parameters.GWL_EXSTYLE, library.GetWindowLong(handle, library.GetWindowLong_Parameters.GWL_EXSTYLE) Or library.WindowStyleConstants.WS_EX_TOOLWINDOW Or library.WindowStyleConstants.WS_EX_NOACTIVATE Or library.WindowStyleConstants.WS_EX_LAYERED Or library.WindowStyleConstants.WS_EX_TRANSPARENT)
+                library.SetWindowLong(handle, library.gwl.exstyle, library.GetWindowLong(handle, library.gwl.exstyle) Or library.style_flag.background Or library.style_flag.noactivate Or library.style_flag.transparent Or library.style_flag.clickthrough)
 
                 'Update position
                 UpdatePosition()
