@@ -354,6 +354,8 @@ Partial Module effects
 				animation_thread.Abort()
 				animation_thread.Join()
 				If thumbnail IsNot Nothing Then thumbnail.Dispose()
+				' A closed start menu is left at alpha 0 until it opens again.
+				remove_layered(lib_handles.start_menu)
 			Catch
 			Finally
 				animation_thread = Nothing
@@ -596,13 +598,21 @@ Partial Module effects
 							' runs from the current value down to 0.
 							muxer.AddConcurrent(.windowHandle, .value, 1.0 - .value, lib_animate.curve_shape.easy_in, animation_fps_step)
 						ElseIf ((.flag And thumbnail_flag.minimize) = thumbnail_flag.minimize) Then
+							' From here on the thumbnail stands in for the window, which goes to
+							' alpha 0 until a show animation ends.
 							With window
 								.lock_on_screen -= 1
+								.opacity = 0
+								set_layered(.handle)
+								set_transparent(.handle, 0)
 							End With
 							muxer.AddConcurrent(.windowHandle, .value, -.value, lib_animate.curve_shape.easy_out, animation_fps_step)
 						ElseIf ((.flag And thumbnail_flag.close) = thumbnail_flag.close) Then
 							With window
 								.lock_on_screen -= 1
+								.opacity = 0
+								set_layered(.handle)
+								set_transparent(.handle, 0)
 							End With
 						End If
 					End If
@@ -978,7 +988,7 @@ Partial Module effects
 							start_X = window.position.Right
 							start_Y = random.Next(window.position.Top, window.position.Bottom)
 						Else
-							start_X = random.Next(window.position.Left - particle_diagonal_width, window.position.Right)
+							start_X = random.Next(window.position.Left, window.position.Right + particle_diagonal_width)
 							If start_X < window.position.Right Then
 								If previous_position.Top > window.position.Top Then
 									start_Y = random.Next(window.position.Bottom, window.position.Bottom + particle_diagonal_width)
@@ -996,7 +1006,7 @@ Partial Module effects
 					Else
 						start_X = random.Next(window.position.Left, window.position.Right)
 						If previous_position.Top > window.position.Top Then
-							start_Y = window.position.Bottom - particle_diagonal_width
+							start_Y = window.position.Bottom
 						Else
 							start_Y = window.position.Top - particle_diagonal_width
 						End If
@@ -1338,7 +1348,7 @@ Partial Module effects
 		End Sub
 		Public Overrides Sub start_changing(ByRef window As window_information)
 			If Not is_busy Then
-				If Not check AndAlso lib_system_related.is_dwm_thumbnails Then
+				If lib_system_related.is_dwm_thumbnails Then
 					' Only windows taller than 80 px are given the jelly effect, and only when DWM
 					' thumbnails are available.
 					If window.position.Height > 80 Then
@@ -1781,7 +1791,7 @@ Partial Module effects
 					Dim oldRectPosX, convert, oldWinPosX, oldX, workX As Integer
 					Try
 						If window.position.Left < bounds.Left Then
-							oldX = bounds.Right + window.position.Left
+							oldX = bounds.Width + window.position.Left
 							' If fewer than limit pixels of the window remain inside bounds, the
 							' window warps to the opposite side of the working area. Otherwise it
 							' slides back so its edge lines up with bounds.Left.
@@ -1789,12 +1799,12 @@ Partial Module effects
 								TransitionX = window.position.Right - bounds.Left
 								workX = boundsWorkarea.Right - window.position.Width
 							Else
-								TransitionX = bounds.Left + window.position.Left
+								TransitionX = window.position.Left - bounds.Left
 								workX = bounds.Left
 							End If
 						Else
 							If window.position.Right > bounds.Right Then
-								oldX = window.position.Left - bounds.Right
+								oldX = window.position.Left - bounds.Width
 								If bounds.Right < window.position.Left + limit Then
 									TransitionX = window.position.Left - bounds.Right
 									workX = boundsWorkarea.Left
@@ -1867,7 +1877,7 @@ Partial Module effects
 						update_data(window)
 					Else
 						' While the window crosses the left or right edge, the thumbnail is drawn
-						' at the opposite side, offset by bounds.Right, to show the part that is
+						' at the opposite side, offset by bounds.Width, to show the part that is
 						' off screen. It is hidden by setting opacity 0 as soon as the window is
 						' fully inside.
 						If window.position.Left < bounds.Left Then
@@ -1875,14 +1885,14 @@ Partial Module effects
 								is_thumbnail_hidden = False
 								thumbnail.opacity(default_opacity)
 							End If
-							thumbnail.set_position(bounds.Right + window.position.Left, window.position.Top)
+							thumbnail.set_position(bounds.Width + window.position.Left, window.position.Top)
 						Else
 							If window.position.Right > bounds.Right Then
 								If is_thumbnail_hidden Then
 									is_thumbnail_hidden = False
 									thumbnail.opacity(default_opacity)
 								End If
-								thumbnail.set_position(window.position.Left - bounds.Right, window.position.Top)
+								thumbnail.set_position(window.position.Left - bounds.Width, window.position.Top)
 							Else
 								If Not is_thumbnail_hidden Then
 									is_thumbnail_hidden = True

@@ -234,7 +234,7 @@ Partial Module library
 
     Public Class display : Inherits Form
 
-        Private Shared ReadOnly intptr_minusone As IntPtr
+        Private Shared ReadOnly intptr_minusone As New IntPtr(-1)
         Private Shared ReadOnly point_zero As Point
 
         Private blnde As blnd

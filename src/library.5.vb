@@ -214,9 +214,9 @@ Partial Module library
             ' second one.
             magnifiersSynchronization.WaitOne()
             If lib_system_related.v_nt62p Then
-                initializationStage = Math.Max(magnifierWhite.TryInitialize(), magnifierBlack.TryInitialize())
+                initializationStage = Math.Min(magnifierWhite.TryInitialize(), magnifierBlack.TryInitialize())
             Else
-                initializationStage = Math.Max(asynchronousMagnifierWhite.TryInitialize(), asynchronousMagnifierBlack.TryInitialize())
+                initializationStage = Math.Min(asynchronousMagnifierWhite.TryInitialize(), asynchronousMagnifierBlack.TryInitialize())
             End If
             ' TryInitialize returns A6 only once the inner child, the source area and the callback
             ' are all set.

@@ -314,8 +314,7 @@ Partial Module library
                                             x = .x + Convert.ToInt32(value * .offset_x) : y = .y + Convert.ToInt32(value * .offset_y)
                                             If core.window_get(handle, info) Then
                                                 With info
-                                                    .position.Left = x
-                                                    .position.Top = y
+                                                    .position.Offset(x - .position.Left, y - .position.Top)
                                                 End With
                                             End If
                                         End With
@@ -545,7 +544,7 @@ Partial Module library
             Dim color_hsv As lib_color.color
             Dim color_contrast As Color
             Try
-                With color
+                With raw_color
                     c_a = .A
                     a = 255 - c_a
                     ' Integer blend where \ binds looser than *. A 128 and R 200 give a = 127 and
@@ -553,6 +552,7 @@ Partial Module library
                     ' is at most 255 - A.
                     c_r = c_a + .R * a \ 255 : c_g = c_a + .G * a \ 255 : c_b = c_a + .B * a \ 255
                     color = Color.FromArgb(255, c_r, c_g, c_b)
+                    color_hsv = New lib_color.color(color)
                     ' The old brush is disposed before it is replaced, and a failing Dispose is
                     ' ignored.
                     If color_contrast_brush IsNot Nothing Then Try : color_contrast_brush.Dispose() : Catch : End Try
@@ -570,7 +570,7 @@ Partial Module library
                     Else
                         color_contrast = Color.White
                     End If
-                    color_contrast_brush = New SolidBrush(color)
+                    color_contrast_brush = New SolidBrush(color_contrast)
                 End With
             Finally
                 color_hsv = Nothing
@@ -635,7 +635,7 @@ Partial Module library
                 ' With notify False only raw_color is stored; no event fires and no blur change is
                 ' reported.
                 If notify Then
-                    If Not color_grabbed = color Then
+                    If Not color_grabbed = raw_color Then
                         raw_color = color_grabbed
                         process_color()
                         If is_blur_change Then

@@ -31,6 +31,25 @@ Public Class EffectsTests
     End Sub
 
     <Fact>
+    Public Sub Exit_gives_the_windows_their_opacity_back()
+        Assert.True(start_fresh())
+        ' Shuffle, a visibility effect, is built where DWM reports thumbnails.
+        lib_system_related.is_dwm_thumbnails = True
+        Try
+            load(effects_available.visibility_fade_shuffle)
+        Finally
+            lib_system_related.is_dwm_thumbnails = False
+        End Try
+        Assert.True(effects_enabled(effect_type.visibility))
+        Dim window = DirectCast(Runtime.Serialization.FormatterServices.GetUninitializedObject(GetType(window_information)), window_information)
+        window.handle = New IntPtr(4321) : window.default_opacity = 200 : window.opacity = 0
+        core.window_list.AddUniqueConcurrent(window.handle, window)
+        sharedContext.exit_program()
+        core.window_list.TryPopConcurrent(window.handle, window)
+        Assert.Equal(200, window.opacity)
+    End Sub
+
+    <Fact>
     Public Sub The_contrast_screen_fades_down()
         Dim helper_type As Type = GetType(effect_being_activated_focus).GetNestedType("effectHelper", Reflection.BindingFlags.NonPublic)
         Dim helper As Object = Runtime.Serialization.FormatterServices.GetUninitializedObject(helper_type)
@@ -50,6 +69,50 @@ Public Class LibraryTests
         Assert.False(window.is_intersection(New Rect(New Drawing.Rectangle(200, 0, 100, 100))))
         Assert.False(window.is_intersection(New Rect(New Drawing.Rectangle(-300, 0, 100, 100))))
         Assert.True(window.is_intersection(New Rect(New Drawing.Rectangle(50, 50, 100, 100))))
+    End Sub
+
+    <Fact>
+    Public Sub The_accent_colour_is_blended_from_the_system_colour_with_a_contrast_text()
+        Assert.True(start_fresh())
+        Dim system = DirectCast(Runtime.Serialization.FormatterServices.GetUninitializedObject(GetType(lib_system_related)), lib_system_related)
+        Dim changes As Integer = 0
+        Dim changed As lib_system_related.colorization_changedEventHandler = Sub(blur) changes += 1
+        AddHandler lib_system_related.colorization_changed, changed
+        Try
+            system.update_color()
+        Finally
+            RemoveHandler lib_system_related.colorization_changed, changed
+        End Try
+        Assert.Equal(0, changes)
+        ' A raw colour at alpha 128 blends as its comment says: 200 gives 128 + 200 * 127 \ 255. A
+        ' light green gets dark text of its own hue, at value 40.
+        GetType(lib_system_related).GetField("raw_color", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing, Drawing.Color.FromArgb(128, 0, 200, 0))
+        GetType(lib_system_related).GetMethod("process_color", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(system, Nothing)
+        Assert.Equal(Drawing.Color.FromArgb(255, 128, 227, 128), lib_system_related.color)
+        Dim contrast As New lib_color.color(lib_system_related.color)
+        contrast.v = 40
+        Assert.Equal(contrast.toColor(), lib_system_related.color_contrast_brush.Color)
+        Assert.NotEqual(Drawing.Color.White, lib_system_related.color_contrast_brush.Color)
+    End Sub
+
+    <Fact>
+    Public Sub The_position_muxer_moves_the_whole_stored_rectangle()
+        Dim window = DirectCast(Runtime.Serialization.FormatterServices.GetUninitializedObject(GetType(window_information)), window_information)
+        window.handle = New IntPtr(1234) : window.position = New Rect(New Drawing.Rectangle(100, 50, 300, 200))
+        core.window_list.AddUniqueConcurrent(window.handle, window)
+        Try
+            Dim muxer As New lib_muxer_position()
+            muxer.Aquire()
+            muxer.Add(window, 40, 10)
+            muxer.Updated()
+            muxer.Release()
+            pump(Function() window.position.Left <> 100)
+            Assert.NotEqual(100, window.position.Left)
+            Assert.Equal(300, window.position.Width)
+            Assert.Equal(200, window.position.Height)
+        Finally
+            core.window_list.TryPopConcurrent(window.handle, window)
+        End Try
     End Sub
 
     <Fact>

@@ -42,7 +42,6 @@ Friend Class HeaderLabel
         If buffer Is Nothing Then RenderBuffer()
         rc = e.ClipRectangle
         With e.Graphics
-            .CompositingMode = Drawing2D.CompositingMode.SourceCopy
             ' Source and destination share one rectangle because the buffer is exactly
             ' control-sized.
             .DrawImage(buffer, rc, rc, GraphicsUnit.Pixel)
