@@ -41,7 +41,7 @@ Partial Module library
                 ' while the lock is held.
                 count = data.Count - 1
                 '
-                Using fs As New System.IO.FileStream(file, IO.FileMode.Create, IO.FileAccess.Write, IO.FileShare.None, IO_bufor_size_bytes, IO.FileOptions.RandomAccess)
+                Using fs As New System.IO.FileStream(file & ".tmp", IO.FileMode.Create, IO.FileAccess.Write, IO.FileShare.None, IO_bufor_size_bytes, IO.FileOptions.RandomAccess)
                     '
                     ' * PASS THROUGH EACH ITEM
                     With fs
@@ -52,7 +52,8 @@ Partial Module library
                             obj = data.Values(i)
                             ' Each entry is the key string, then a count byte, then the
                             ' importType byte, then the payload. The count byte is 0 for a
-                            ' single value and the element count for an array.
+                            ' single value and the element count for an array. An empty
+                            ' array has count 0 with the empty marker before its type byte.
                             If TypeOf obj Is String Then
                                 stream_functions.writeStringHelper(byte_array, fs, data.Keys(i), stream_functions.encodingType.system, False, True)
                                 fs.WriteByte(0)
@@ -62,8 +63,9 @@ Partial Module library
                                 stream_functions.writeStringHelper(byte_array, fs, data.Keys(i), stream_functions.encodingType.system, False, True)
                                 With DirectCast(obj, String())
                                     ' More than 255 elements makes Convert.ToByte throw, which
-                                    ' ends this save in the Catch below.
+                                    ' ends this save in the Catch below and keeps the saved file.
                                     fs.WriteByte(Convert.ToByte(.Length))
+                                    If .Length = 0 Then fs.WriteByte(importType.empty)
                                     fs.WriteByte(importType.string)
                                     For Each ii As String In DirectCast(obj, String())
                                         stream_functions.writeStringHelper(byte_array, fs, ii, stream_functions.encodingType.system, False, True)
@@ -82,6 +84,7 @@ Partial Module library
                                 stream_functions.writeStringHelper(byte_array, fs, data.Keys(i), stream_functions.encodingType.system, False, True)
                                 With DirectCast(obj, Boolean())
                                     fs.WriteByte(Convert.ToByte(.Length))
+                                    If .Length = 0 Then fs.WriteByte(importType.empty)
                                     fs.WriteByte(importType.boolean)
                                     For Each ii As Boolean In DirectCast(obj, Boolean())
                                         If ii Then
@@ -117,6 +120,7 @@ Partial Module library
                                 stream_functions.writeStringHelper(byte_array, fs, data.Keys(i), stream_functions.encodingType.system, False, True)
                                 With DirectCast(obj, Double())
                                     fs.WriteByte(Convert.ToByte(.Length))
+                                    If .Length = 0 Then fs.WriteByte(importType.empty)
                                     fs.WriteByte(importType.double)
                                     For Each ii As Double In DirectCast(obj, Double())
                                         byte_array = BitConverter.GetBytes(ii)
@@ -133,6 +137,7 @@ Partial Module library
                                 With DirectCast(obj, Int32())
                                     stream_functions.writeStringHelper(byte_array, fs, data.Keys(i), stream_functions.encodingType.system, False, True)
                                     fs.WriteByte(Convert.ToByte(.Length))
+                                    If .Length = 0 Then fs.WriteByte(importType.empty)
                                     fs.WriteByte(importType.int32)
                                     For Each ii As Int32 In DirectCast(obj, Int32())
                                         byte_array = BitConverter.GetBytes(ii)
@@ -149,6 +154,7 @@ Partial Module library
                                 stream_functions.writeStringHelper(byte_array, fs, data.Keys(i), stream_functions.encodingType.system, False, True)
                                 With DirectCast(obj, Int64())
                                     fs.WriteByte(Convert.ToByte(.Length))
+                                    If .Length = 0 Then fs.WriteByte(importType.empty)
                                     fs.WriteByte(importType.int64)
                                     For Each ii As Int64 In DirectCast(obj, Int64())
                                         byte_array = BitConverter.GetBytes(ii)
@@ -165,6 +171,7 @@ Partial Module library
                                 stream_functions.writeStringHelper(byte_array, fs, data.Keys(i), stream_functions.encodingType.system, False, True)
                                 With DirectCast(obj, Int16())
                                     fs.WriteByte(Convert.ToByte(.Length))
+                                    If .Length = 0 Then fs.WriteByte(importType.empty)
                                     fs.WriteByte(importType.int16)
                                     For Each ii As Int16 In DirectCast(obj, Int16())
                                         byte_array = BitConverter.GetBytes(ii)
@@ -181,13 +188,14 @@ Partial Module library
                                 '
                                 ' *** WRITE PAYLOAD
                                 With DirectCast(obj, Byte())
-                                    ' Byte arrays carry a 4-byte length instead of the single
-                                    ' count byte, so only they may hold more than 255
+                                    ' Byte arrays carry a count byte of 1 and a 4-byte length
+                                    ' after the type byte, so only they may hold more than 255
                                     ' elements.
                                     length = .Length
                                     Dim length_byte() As Byte = BitConverter.GetBytes(length)
-                                    fs.Write(length_byte, 0, 4)
+                                    fs.WriteByte(1)
                                     fs.WriteByte(importType.byte)
+                                    fs.Write(length_byte, 0, 4)
                                     fs.Write(DirectCast(obj, Byte()), 0, length)
                                 End With
                             End If
@@ -196,6 +204,9 @@ Partial Module library
                         .Close()
                     End With
                 End Using
+                ' The finished file then takes the saved one's place, so a failed write leaves
+                ' the saved file whole.
+                If IO.File.Exists(file) Then IO.File.Replace(file & ".tmp", file, Nothing) Else IO.File.Move(file & ".tmp", file)
                 ' Only a completed write stops the timer. After a failed or skipped save the
                 ' timer keeps running and the save is tried again 5 seconds later.
                 timer_save.Stop()
@@ -275,12 +286,13 @@ Partial Module library
                                 ' Such text is kept as a String.
                                 If Decimal.TryParse(value, d) Then
                                     ' Whole values choose their type by size: "42" gives Byte,
-                                    ' "300" and "-5" give Int32, "3000000000" gives Int64.
+                                    ' "300" and "-5" give Int32, "3000000000" and "-3000000000"
+                                    ' give Int64.
                                     ' "1.0" also counts as whole and gives Byte. "2.5" gives
                                     ' Double.
                                     If d Mod 1 = 0 Then
                                         ' * VALUE IS AN INTEGER
-                                        If d > 2147483647 Then
+                                        If d > 2147483647 OrElse d < -2147483648 Then
                                             data.Add(key, Convert.ToInt64(d))
                                         ElseIf d <= 255 AndAlso d >= 0 Then
                                             data.Add(key, Convert.ToByte(d))
@@ -319,6 +331,8 @@ Partial Module library
             [double] = 5
             [string] = 6
             [rectangle] = 7
+            ' Written between a zero count byte and the type byte of an array with no elements.
+            [empty] = 8
             rule = 30
         End Enum
         ''' <summary>
@@ -376,12 +390,9 @@ Partial Module library
                 Return False
             End If
         End Function
-        ''' <summary>
-        ''' Values are read into an Int32 array, so an Int16 array is stored back as Int32().
-        ''' </summary>
         Private Function ArrayImportHelperInt16(ByRef c As Int32, <[In]> ByRef fs As IO.Stream, ByRef result As Object) As Boolean
             ' c is the last index, so c + 1 values are read.
-            Dim array(c) As Int32
+            Dim array(c) As Int16
             Try
                 For i As Int32 = 0 To c
                     If stream_functions.tryReadInt16(fs, array(i), False) = False Then Return Nothing
@@ -482,7 +493,8 @@ ReadFile:               '
                                             '
                                             ' ** READ ARRAY LENGTH SEGMENT
                                             count = fs.ReadByte()
-                                            ' A value of 0 means a single value follows. Any
+                                            ' A value of 0 means a single value follows, or an
+                                            ' empty array when the empty marker comes next. Any
                                             ' other value is the element count of an array. A
                                             ' short read anywhere in this loop ends loading
                                             ' quietly and keeps the entries read so far. Only an
@@ -525,6 +537,18 @@ ReadFile:               '
                                                             '
                                                             ' * RECTENGLER
                                                             If TryImportRectangle(fs, result) = False Then Exit Sub
+                                                        Case importType.empty
+                                                            '
+                                                            ' * EMPTY ARRAY, of the type in the next byte
+                                                            Select Case fs.ReadByte()
+                                                                Case importType.boolean : result = New Boolean() {}
+                                                                Case importType.double : result = New Double() {}
+                                                                Case importType.int16 : result = New Int16() {}
+                                                                Case importType.int32 : result = New Int32() {}
+                                                                Case importType.int64 : result = New Int64() {}
+                                                                Case importType.string : result = New String() {}
+                                                                Case Else : Exit Sub
+                                                            End Select
                                                         Case -1
                                                             Exit Sub
                                                         Case Else
@@ -552,15 +576,14 @@ ReadFile:               '
                                                         Case importType.byte
                                                             ' * BITTER
                                                             Dim typeB4 = New Byte(3) {}
-                                                            ' This buffer is sized from count before count is
-                                                            ' rebuilt from the four length bytes below.
-                                                            Dim bit() As Byte = New Byte(count) {}
+                                                            Dim bit() As Byte
                                                             Try
                                                                 '
                                                                 ' * RETRIEVE ARRAY LENGTH
-                                                                If fs.Read(typeB4, 1, 3) <> 3 Then Exit Sub
-                                                                typeB4(0) = Convert.ToByte(count)
+                                                                ' The 4-byte length follows the type byte.
+                                                                If fs.Read(typeB4, 0, 4) <> 4 Then Exit Sub
                                                                 count = BitConverter.ToInt32(typeB4, 0)
+                                                                bit = New Byte(count - 1) {}
                                                                 '
                                                                 ' * RETRIEVE ARRAY PAYLOAD
                                                                 If fs.Read(bit, 0, count) = count Then
@@ -730,6 +753,7 @@ ReadFile:               '
                     timer_save.Enabled = False
                     saving()
                 End If
+                timer_save.Dispose()
             End If
         End Sub
 #End Region
