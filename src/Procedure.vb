@@ -737,11 +737,10 @@ Public Class Corral(Of type)
         Dim i As Integer
 
         Try
-            ' Scans from the cursor, so items already taken are never dropped. Equals is called on
-            ' the stored item, not on the argument.
+            ' Scans from the cursor, so items already taken are never dropped.
             i = index
             While i <> count_array
-                If occupied(i) AndAlso data(i).Equals(item) Then
+                If occupied(i) AndAlso EqualityComparer(Of type).Default.Equals(data(i), item) Then
                     occupied(i) = False : data(i) = Nothing : count_occupied -= 1
 
                     Return True
@@ -941,9 +940,8 @@ Public Class Corral(Of type)
     Friend Function PutUnique(ByRef Corral As Corral(Of type)) As Boolean
         Dim item As type, index As Integer, occupied() As Boolean, Return_Value As Boolean
 
-        ' When this corral is empty, every item is put without a uniqueness check, so duplicates
-        ' within the source are kept. True is returned even if the source held nothing.
-        If count_occupied = 0 Then Put(Corral) : Return True
+        ' With nothing on either side there is nothing to put.
+        If count_occupied = 0 AndAlso Corral.count_occupied = 0 Then Return False
 
         Try
             With Corral
@@ -1127,6 +1125,7 @@ Partial Public Class ConcurrentMultiDictionary(Of TKey1, TKey2, TValue)
             Keys1(index) = Keys1(Count)
             Keys2(index) = Keys2(Count)
         End If
+        Value = True
 
         Return Value
     End Function

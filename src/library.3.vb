@@ -212,8 +212,9 @@ Partial Module library
                 GC.SuppressFinalize(Me)
                 If Not Me.Bitmap Is Nothing Then
                     Try
+                        ' The bitmap is selected out of the DC first, so it can be deleted.
+                        SelectObject(Me.mdc, Me.omg)
                         DeleteObject(Me.hmg)
-                        DeleteDC(Me.omg)
                         DeleteDC(Me.mdc)
                         Me.Bitmap.Dispose()
                     Finally
@@ -314,6 +315,7 @@ Partial Module library
                 bytes = Convert.FromBase64String(content)
                 Using s As New IO.MemoryStream(bytes, 0, bytes.Length)
                     s.Write(bytes, 0, bytes.Length)
+                    s.Position = 0
                     Return Bitmap.FromStream(s, True, True)
                 End Using
             Catch
@@ -350,7 +352,7 @@ Partial Module library
             system = 0
             ascii = 1
             unicode = 0
-            utf8 = 1
+            utf8 = 2
         End Enum
 
         Friend Shared encoding As New System.Text.ASCIIEncoding
@@ -404,6 +406,8 @@ Partial Module library
                             Return encoding_unicode.GetString(trejt, 0, length)
                         Case encodingType.ascii
                             Return encoding.GetString(trejt, 0, length)
+                        Case encodingType.utf8
+                            Return encoding_UTF8.GetString(trejt, 0, length)
                     End Select
                     ' Any other encoding value returns Nothing after the bytes have already been
                     ' consumed.
@@ -428,6 +432,8 @@ Partial Module library
                             result = encoding_unicode.GetString(trejt, 0, length)
                         Case encodingType.ascii
                             result = encoding.GetString(trejt, 0, length)
+                        Case encodingType.utf8
+                            result = encoding_UTF8.GetString(trejt, 0, length)
                         Case Else
                             Return False
                     End Select
@@ -534,7 +540,7 @@ Partial Module library
             Finally
                 trejt = Nothing
             End Try
-            Return Nothing
+            Return True
         End Function
         ''' <summary>
         ''' bufor is replaced with a new array. A Nothing text throws inside the Try and yields
@@ -555,10 +561,14 @@ Partial Module library
                         pcount = encoding.GetMaxByteCount(length)
                         ReDim bufor(pcount - 1)
                         pcount = encoding.GetBytes(text, 0, length, bufor, 0)
+                    Case encodingType.utf8
+                        pcount = encoding_UTF8.GetMaxByteCount(length)
+                        ReDim bufor(pcount - 1)
+                        pcount = encoding_UTF8.GetBytes(text, 0, length, bufor, 0)
                     Case Else
                         Return False
                 End Select
-                If reverse Then Array.Reverse(bufor)
+                If reverse Then Array.Reverse(bufor, 0, pcount)
                 ' The prefix counts encoded bytes, not characters. "abc" gets 6 with system and 3
                 ' with ascii.
                 If pascal Then write(stream, pcount)

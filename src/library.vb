@@ -143,7 +143,7 @@ Partial Module library
             Dim parts As String()
             If params IsNot Nothing Then
                 has_params = True
-                ReDim parts(params.Count)
+                ReDim parts(params.Count - 1)
                 Try
                     For Each pair As KeyValuePair(Of String, String) In params
                         parts(i) = pair.Key & "=" & Uri.EscapeDataString(pair.Value)
@@ -157,7 +157,11 @@ Partial Module library
             End If
             If Not post Then
                 If has_params Then
-                    If Not url.Contains("?") Then url &= "?"
+                    If Not url.Contains("?") Then
+                        url &= "?"
+                    ElseIf Not url.EndsWith("?") Then
+                        url &= "&"
+                    End If
                     url &= query
                 End If
                 request = DirectCast(Net.WebRequest.Create(url), Net.HttpWebRequest)
