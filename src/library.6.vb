@@ -147,7 +147,8 @@ Partial Module library
         ''' <summary>
         ''' Runs for the life of the process. It holds the corral lock while stepping every queued
         ''' window and lets go only for the 30 ms sleep between frames. It waits for Updated when
-        ''' nothing is queued. Any exception leaves through the empty Catch and the thread ends.
+        ''' nothing is queued. An exception in one window's step is caught there, so the thread
+        ''' and its lock go on as usual.
         ''' </summary>
         Private Sub animation()
             Dim window As library.window_information = Nothing
@@ -161,43 +162,48 @@ Partial Module library
                     While .WaitForUpdate(-1)
                         While Not .IsEmpty
                             While .Take(got_handle, got_information)
-                                With got_information
-                                    ' Each frame adds 0.1, so a fade finishes after ten frames,
-                                    ' about 300 ms plus work. Ten steps of 0.1 sum to just under
-                                    ' 1.0, which is why the test is 0.99 and not 1.
-                                    .value += 0.1
-                                    If .offset_negative Then
-                                        ' A fade out (negative offset) uses easy_out and a fade in
-                                        ' uses easy_in. Example: 255 to 55 stores offset -200, and
-                                        ' a curve value of 0.5 gives 255 - 100 = 155.
-                                        ' Convert.ToByte rounds and throws once the sum leaves
-                                        ' 0..255.
-                                        result_opacity = Convert.ToByte(.from_opacity + lib_animate.cubic_bezier(.value, lib_animate.curve_shape.easy_out) * .offset_opacity)
-                                    Else
-                                        result_opacity = Convert.ToByte(.from_opacity + lib_animate.cubic_bezier(.value, lib_animate.curve_shape.easy_in) * .offset_opacity)
-                                    End If
-                                    If core.window_get(got_handle, window) Then
-                                        window.opacity = result_opacity
-                                        If .value > 0.99 Then
-                                            to_change.DropLast()
-                                            ' Only a window ending at 255 with a default of 255
-                                            ' loses the layered style. Any other result stays
-                                            ' layered at its final opacity.
-                                            If result_opacity = 255 AndAlso window.default_opacity = 255 Then
-                                                remove_layered(got_handle)
+                                Try
+                                    With got_information
+                                        ' Each frame adds 0.1, so a fade finishes after ten frames,
+                                        ' about 300 ms plus work. Ten steps of 0.1 sum to just under
+                                        ' 1.0, which is why the test is 0.99 and not 1.
+                                        .value += 0.1
+                                        If .offset_negative Then
+                                            ' A fade out (negative offset) uses easy_out and a fade in
+                                            ' uses easy_in. Example: 255 to 55 stores offset -200, and
+                                            ' a curve value of 0.5 gives 255 - 100 = 155.
+                                            ' Convert.ToByte rounds and throws once the sum leaves
+                                            ' 0..255.
+                                            result_opacity = Convert.ToByte(.from_opacity + lib_animate.cubic_bezier(.value, lib_animate.curve_shape.easy_out) * .offset_opacity)
+                                        Else
+                                            result_opacity = Convert.ToByte(.from_opacity + lib_animate.cubic_bezier(.value, lib_animate.curve_shape.easy_in) * .offset_opacity)
+                                        End If
+                                        If core.window_get(got_handle, window) Then
+                                            window.opacity = result_opacity
+                                            If .value > 0.99 Then
+                                                to_change.DropLast()
+                                                ' Only a window ending at 255 with a default of 255
+                                                ' loses the layered style. Any other result stays
+                                                ' layered at its final opacity.
+                                                If result_opacity = 255 AndAlso window.default_opacity = 255 Then
+                                                    remove_layered(got_handle)
+                                                Else
+                                                    set_transparent(got_handle, result_opacity)
+                                                End If
                                             Else
                                                 set_transparent(got_handle, result_opacity)
                                             End If
                                         Else
-                                            set_transparent(got_handle, result_opacity)
+                                            ' The window is no longer known, so nothing is drawn. The
+                                            ' entry keeps stepping until it counts as finished and is
+                                            ' dropped then.
+                                            If .value > 0.99 Then to_change.DropLast()
                                         End If
-                                    Else
-                                        ' The window is no longer known, so nothing is drawn. The
-                                        ' entry keeps stepping until it counts as finished and is
-                                        ' dropped then.
-                                        If .value > 0.99 Then to_change.DropLast()
-                                    End If
-                                End With
+                                    End With
+                                Catch
+                                    ' A failing window call ends only this window's step; the thread goes
+                                    ' on, holding the lock for the rest of the frame.
+                                End Try
                             End While
                             .ReCorral()
                             .Release()
@@ -290,7 +296,8 @@ Partial Module library
         ''' <summary>
         ''' Each handle owns a corral of moves. Per frame only the move taken first is stepped and
         ''' then put back, so queued moves run one after another. A finished move is dropped, and
-        ''' the handle itself is dropped once its corral is empty.
+        ''' the handle itself is dropped once its corral is empty. An exception in one handle's step
+        ''' is caught there, so the thread and its lock go on as usual.
         ''' </summary>
         Private Sub animation()
             Dim info As library.window_information = Nothing
@@ -301,37 +308,42 @@ Partial Module library
                     While .WaitForUpdate(-1)
                         While Not .IsEmpty
                             While .Take(handle, pending)
-                                With pending
-                                    If .Take(window) Then
-                                        With window
-                                            ' Steps by the move's own increase, so 0.1 gives about
-                                            ' ten frames of at least 30 ms each.
-                                            .value += window.increase
-                                            value = lib_animate.cubic_bezier(.value, .curve_shape)
-                                            ' Position is start plus curve times offset. From x
-                                            ' 100 with offset_x 200 and a curve value of 0.5, x is
-                                            ' 200. Convert.ToInt32 rounds halves to even.
-                                            x = .x + Convert.ToInt32(value * .offset_x) : y = .y + Convert.ToInt32(value * .offset_y)
-                                            If core.window_get(handle, info) Then
-                                                With info
-                                                    .position.Offset(x - .position.Left, y - .position.Top)
-                                                End With
-                                            End If
-                                        End With
+                                Try
+                                    With pending
+                                        If .Take(window) Then
+                                            With window
+                                                ' Steps by the move's own increase, so 0.1 gives about
+                                                ' ten frames of at least 30 ms each.
+                                                .value += window.increase
+                                                value = lib_animate.cubic_bezier(.value, .curve_shape)
+                                                ' Position is start plus curve times offset. From x
+                                                ' 100 with offset_x 200 and a curve value of 0.5, x is
+                                                ' 200. Convert.ToInt32 rounds halves to even.
+                                                x = .x + Convert.ToInt32(value * .offset_x) : y = .y + Convert.ToInt32(value * .offset_y)
+                                                If core.window_get(handle, info) Then
+                                                    With info
+                                                        .position.Offset(x - .position.Left, y - .position.Top)
+                                                    End With
+                                                End If
+                                            End With
 
-                                        If window.value > 0.99 Then
-                                            .DropLast()
-                                            If .IsEmpty Then
-                                                to_change.DropLast()
+                                            If window.value > 0.99 Then
+                                                .DropLast()
+                                                If .IsEmpty Then
+                                                    to_change.DropLast()
+                                                End If
+                                            Else
+                                                .PutBack()
                                             End If
-                                        Else
-                                            .PutBack()
+                                            ' move is called on every frame, including the one that
+                                            ' finishes the move.
+                                            move(handle, x, y)
                                         End If
-                                        ' move is called on every frame, including the one that
-                                        ' finishes the move.
-                                        move(handle, x, y)
-                                    End If
-                                End With
+                                    End With
+                                Catch
+                                    ' A failing step, such as move, ends only this handle's frame; the thread
+                                    ' goes on, holding the lock for the rest of the frame.
+                                End Try
                             End While
                             .ReCorral()
                             .Release()

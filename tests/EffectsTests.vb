@@ -116,6 +116,22 @@ Public Class LibraryTests
     End Sub
 
     <Fact>
+    Public Sub The_opacity_muxer_finishes_a_fade_whose_window_call_fails()
+        ' Under Mono set_transparent throws on every frame, as any failing window call would.
+        Dim window = DirectCast(Runtime.Serialization.FormatterServices.GetUninitializedObject(GetType(window_information)), window_information)
+        window.handle = New IntPtr(4322) : window.default_opacity = 200 : window.opacity = 200
+        core.window_list.AddUniqueConcurrent(window.handle, window)
+        Try
+            Dim muxer As New lib_muxer_opacity()
+            muxer.add(window, 100)
+            pump(Function() window.opacity = 100)
+            Assert.Equal(100, window.opacity)
+        Finally
+            core.window_list.TryPopConcurrent(window.handle, window)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub The_thumbnail_cache_keeps_four_and_refuses_the_fifth()
         Dim cache As New ConcurrentFourStack(Of String)
         For Each item In {"a", "b", "c", "d"}
