@@ -260,6 +260,7 @@ Partial Module effects
 		Public Overrides Sub Finalize()
 			MyBase.Finalize()
 			effects_locks(effect_type.activate) -= 1
+			effects_locks(effect_type.blur) -= 1
 			effects_locks(effect_type.deactivate) -= 1
 			RemoveHandler core.activated, AddressOf Me.activated
 			RemoveHandler sharedContext.lost_focus, AddressOf Me.lost_focus
@@ -393,8 +394,8 @@ Partial Module effects
 							With sharedContext
 								' This pairs with the increment in open_start_menu or
 								' close_start_menu. The counter only drops when the animation
-								' reaches its end, so an animation that gets interrupted and
-								' restarted adds another increment.
+								' reaches its end; an animation that gets interrupted and
+								' restarted took no second increment.
 								.lock_start_menu_on_screen -= 1
 							End With
 						Else
@@ -409,7 +410,8 @@ Partial Module effects
 		End Sub
 		Dim valueOffset As Double
 		Dim valueFrom As Double
-		Dim value As Double
+		' Above 0.99 no animation is running, so the next open or close takes its own count.
+		Dim value As Double = 1
 		Dim valueCalculated As Double
 
 		Dim position As Rect
@@ -439,6 +441,12 @@ Partial Module effects
 			End If
 			If thumbnail Is Nothing Then thumbnail = New lib_thumbnail.thumbnail(
 					 lib_handles.start_menu, position.Left, position.Top, position.Width, position.Height, callback, shader, False, True)
+			' A running animation is taken over, and its one count is given back when it ends.
+			If value > 0.99 Then
+				With sharedContext
+					.lock_start_menu_on_screen += 1
+				End With
+			End If
 			With thumbnail
 				.flag = thumbnail_flag.show
 				curve = lib_animate.curve_shape.easy_in
@@ -447,9 +455,6 @@ Partial Module effects
 				value = 0
 			End With
 			position_last = position
-			With sharedContext
-				.lock_start_menu_on_screen += 1
-			End With
 
 			lock_values.Set()
 			lib_thumbnail.captureThumbnail(thumbnail)
@@ -459,6 +464,11 @@ Partial Module effects
 			If thumbnail IsNot Nothing Then
 				lock_animation.Reset()
 				lock_values.WaitOne(-1, False)
+				If value > 0.99 Then
+					With sharedContext
+						.lock_start_menu_on_screen += 1
+					End With
+				End If
 				With thumbnail
 					.flag = thumbnail_flag.close
 					curve = lib_animate.curve_shape.easy_out
@@ -467,9 +477,6 @@ Partial Module effects
 					value = 0
 				End With
 				lock_values.Set()
-				With sharedContext
-					.lock_start_menu_on_screen += 1
-				End With
 				lib_thumbnail.captureThumbnail(thumbnail)
 			End If
 		End Sub
@@ -2264,8 +2271,9 @@ Partial Module effects
 								Catch
 								End Try
 						End Select
+					Case Else
+						MyBase.WndProc(m)
 				End Select
-				MyBase.WndProc(m)
 			End Sub
 
 			Protected Overrides Sub OnShown(e As EventArgs)

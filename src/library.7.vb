@@ -63,7 +63,7 @@ Partial Module library
     End Enum
     Public Enum ShowWindowFlags As Integer
         Hide = &H0
-        Force_minimize = &H1
+        Force_minimize = &HB 'SW_FORCEMINIMIZE
     End Enum
 
     ''' <summary>

@@ -369,7 +369,7 @@ Partial Module library
                     ' With was_hid this overwrites alpha, which is the value Dispose later writes
                     ' back to the window.
                     alpha = Convert.ToByte(255.0 * value)
-                    properties.opacity = alpha
+                    val = alpha
                 Else
                     val = Convert.ToByte(255.0 * value)
                 End If
@@ -389,16 +389,17 @@ Partial Module library
 
 #Region "IDisposable Support"
             ''' <summary>
-            ''' Does nothing unless was_hid. SuppressFinalize follows the Disposed flag, so a
-            ''' finalizer will not repeat the work.
+            ''' The window's style is written back only if was_hid; the helper and the pieces are
+            ''' released either way. SuppressFinalize follows the Disposed flag, so a finalizer
+            ''' will not repeat the work.
             ''' </summary>
             Protected Friend Overrides Sub Dispose()
                 'This will properly dispose of a thumbnail, no matter the state or times called
                 If Not Disposed Then
                     Disposed = True
                     GC.SuppressFinalize(Me)
-                    If was_hid Then
-                        Try
+                    Try
+                        If was_hid Then
                             ' If the captured style lacks the 524288 bit, that style is written
                             ' back at index -20. If it has the bit, the captured layered color,
                             ' alpha and flags are reapplied with 2UI added.
@@ -407,21 +408,21 @@ Partial Module library
                             Else
                                 SetLayeredWindowAttributes(handle, color, alpha, flags Or 2UI)
                             End If
-                            If helper IsNot Nothing Then
-                                helper.Release()
-                                For i As Integer = 0 To count_loop
-                                    DWM.DwmUnregisterThumbnail(values(i).handle)
-                                    values(i).properties = Nothing
-                                Next
-                            End If
-                        Finally
-                            values = Nothing
-                            helper = Nothing
-                        End Try
+                        End If
+                        If helper IsNot Nothing Then
+                            helper.Release()
+                            For i As Integer = 0 To count_loop
+                                DWM.DwmUnregisterThumbnail(values(i).handle)
+                                values(i).properties = Nothing
+                            Next
+                        End If
+                    Finally
+                        values = Nothing
+                        helper = Nothing
+                    End Try
 
-                        count = 0
+                    count = 0
 
-                    End If
                 End If
             End Sub
 #End Region

@@ -21,14 +21,14 @@ Namespace Shaders
         ''' The Value of the Shade Effect
         ''' </summary>
         ''' <remarks></remarks>
-        Public Shared ReadOnly ValueProperty As DependencyProperty = DependencyProperty.Register("Visible", GetType(Double), GetType(WindowShader), New UIPropertyMetadata(0.0, PixelShaderConstantCallback(0)))
+        Public Shared ReadOnly ValueProperty As DependencyProperty = DependencyProperty.Register("Value", GetType(Double), GetType(WindowShader), New UIPropertyMetadata(0.0, PixelShaderConstantCallback(0)))
 
         Public Sub New(ByVal shader As String)
 
             Dim pixel_shader = New PixelShader()
             ' Relative pack URI into the "GalroLix" assembly, so the name must match a
-            ' compiled .ps resource under Shaders. For example, "Blur" becomes "/Ixratec
-            ' Visuals;component/Shaders/Blur.ps".
+            ' compiled .ps resource under Shaders. For example, "Fold" becomes
+            ' "/GalroLix;component/Shaders/Fold.ps".
             pixel_shader.UriSource = New Uri("/GalroLix;component/Shaders/" & shader & ".ps", UriKind.Relative)
             With Me
                 .PixelShader = pixel_shader
