@@ -60,10 +60,12 @@ Partial Public Class windowSettings
                         fp4.Enabled = True
                         ne5.Visible = False
                         ne2.Visible = False
-                        cb6.Enabled = True
-                        rb5.Enabled = True
-                        ne3.Visible = Not library.lib_system_related.v_nt62p
-                        ne4.Visible = False
+                        ' Warp and jelly windows come back only where keep momentum and transparent
+                        ' inactive leave them free.
+                        cb6.Enabled = Not cb3.Checked
+                        rb5.Enabled = Not rb2.Checked
+                        ne3.Visible = False
+                        ne4.Visible = Not library.lib_system_related.v_nt62p
 
                         gp2.Counter = 6
                         gp3.Counter = 7
@@ -134,6 +136,9 @@ Partial Public Class windowSettings
                 If _enabled = False Then
                     cb2.Checked = False
                     cb3.Checked = False
+                    ' cb3_CheckedChanged is held off by working, so warp, which a checked cb3 had
+                    ' disabled, is enabled here.
+                    cb6.Enabled = Not wasnt_dwm
 
                     If rb2.Checked Then rb8.Checked = True
                     rb2.Enabled = False
@@ -159,7 +164,8 @@ Partial Public Class windowSettings
                 _enabled = rb2.Checked = False
 
                 If _enabled = False AndAlso rb5.Checked Then rb9.Checked = True
-                rb5.Enabled = _enabled
+                ' Without DWM thumbnails rb5 stays disabled, as update_dwm left it.
+                rb5.Enabled = _enabled AndAlso Not wasnt_dwm
             Finally
                 working = False
                 _enabled = Nothing
@@ -168,8 +174,9 @@ Partial Public Class windowSettings
     End Sub
 
     ''' <summary>
-    ''' cb3 stays enabled only while cb6 is unchecked, and cb3_CheckedChanged mirrors this for cb6.
-    ''' cb6 is a RadioButton, grouped with rb9, rb1 and rb5 in fp2.
+    ''' Warp (cb6) and keep momentum (cb3) exclude each other: checking one clears and disables the
+    ''' other. cb6 is a RadioButton, grouped with rb9, rb1 and rb5 in fp2, so a checked cb3 moves
+    ''' that group to rb9.
     ''' </summary>
     Private Sub cb6_CheckedChanged()
         If working = False Then
@@ -178,7 +185,7 @@ Partial Public Class windowSettings
             Try
                 _enabled = cb6.Checked = False
 
-                If _enabled Then
+                If _enabled = False Then
                     cb3.Checked = False
                 End If
                 cb3.Enabled = _enabled
@@ -196,10 +203,11 @@ Partial Public Class windowSettings
             Try
                 _enabled = cb3.Checked = False
 
-                If _enabled Then
-                    cb6.Checked = False
+                If _enabled = False AndAlso cb6.Checked Then
+                    rb9.Checked = True
                 End If
-                cb6.Enabled = _enabled
+                ' Without DWM thumbnails cb6 stays disabled, as update_dwm left it.
+                cb6.Enabled = _enabled AndAlso Not wasnt_dwm
             Finally
                 working = False
                 _enabled = Nothing
@@ -229,8 +237,8 @@ Partial Public Class windowSettings
             End If
         Else
             If is_thread Then
-                pb2.Visible = False
-                pb1.Visible = True
+                pb1.Visible = False
+                pb2.Visible = True
             End If
         End If
     End Sub
@@ -414,7 +422,8 @@ Partial Public Class windowSettings
         ' yellow at tick 33 (about 1 s), saves at tick 66 (about 2 s), turns green at tick 102 and
         ' hides at 110.
         While ticks <> total_ticks
-            ticks = ticks + 1 'We need to increase ticks to track how many time passed
+            ' Interlocked, so a reset to 0 by update_just_start on the UI thread is not lost.
+            Threading.Interlocked.Increment(ticks) 'We need to increase ticks to track how many time passed
 
             Me.Invoke(safe_progress_update) 'Notify UI thread that we need to update progress
 
@@ -518,6 +527,9 @@ Partial Public Class windowSettings
             update_look_check()
 
             update_loaded_effects()
+            ' No later click clears a stored jelly windows for push or momentum, as cb2 and cb3
+            ' have no restriction handler, so its restriction is applied once here.
+            If rb5.Checked Then rb5_CheckedChanged()
 
             Application.DoEvents()
             ' Handlers are attached only after the saved choices are applied, so restoring them
@@ -721,6 +733,12 @@ Partial Public Class windowSettings
                 ' working is released before the default entries are re-checked, so those changes
                 ' and the call below start the reload.
                 working = False
+                ' The restriction handlers were held off while the effects were cleared, so they
+                ' run now to enable again what the cleared effects had disabled.
+                rb5_CheckedChanged()
+                rb2_CheckedChanged()
+                cb6_CheckedChanged()
+                cb3_CheckedChanged()
 
                 rb7.Checked = True
                 rb8.Checked = True

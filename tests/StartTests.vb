@@ -120,3 +120,119 @@ Public Class TrayMenuTests
         Assert.Equal(368, New lib_database("lib_database").get("nu", 0))
     End Sub
 End Class
+
+Public Class SettingsRestrictionTests
+    ''' <summary>
+    ''' Opens Settings as the tray does, on a machine with or without DWM thumbnails, over the
+    ''' choices stored before.
+    ''' </summary>
+    Private Function open(ByVal dwm As Boolean, ByVal ParamArray stored As effects_available()) As windowSettings
+        database.set("ef", stored)
+        lib_system_related.is_dwm_thumbnails = dwm
+        sharedContext.open_settings()
+        Return Application.OpenForms.OfType(Of windowSettings)().Single()
+    End Function
+
+    ''' <summary>
+    ''' Waits for the reload a change started (Settings refuses to close during it), then closes.
+    ''' </summary>
+    Private Sub close(ByVal settings As windowSettings)
+        lib_system_related.is_dwm_thumbnails = False
+        If settings Is Nothing OrElse settings.IsDisposed Then Return
+        pump(Function() settings.pn1.Enabled AndAlso Not settings.pb1.Visible AndAlso Not settings.pb2.Visible)
+        settings.Close()
+    End Sub
+
+    <Fact>
+    Public Sub Stored_choices_keep_warp_momentum_and_jelly_windows_apart()
+        Assert.True(start_fresh())
+        Dim settings As windowSettings = Nothing
+        Try
+            settings = open(True, effects_available.move_and_resize_kinetic)
+            settings.cb6.Checked = True
+            Assert.False(settings.cb3.Checked)
+            Assert.False(settings.cb3.Enabled)
+            close(settings)
+
+            settings = open(True, effects_available.move_and_resize_warp)
+            settings.cb3.Checked = True
+            Assert.True(settings.rb9.Checked)
+            Assert.False(settings.cb6.Checked)
+            Assert.False(settings.cb6.Enabled)
+            close(settings)
+
+            settings = open(True, effects_available.move_and_resize_jelly_windows)
+            Assert.True(settings.rb5.Checked)
+            Assert.False(settings.cb2.Enabled OrElse settings.cb3.Enabled OrElse settings.rb2.Enabled)
+        Finally
+            close(settings)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub Clearing_a_choice_frees_what_it_had_disabled()
+        Assert.True(start_fresh())
+        Dim settings As windowSettings = open(True)
+        Try
+            ' Jelly windows clears keep momentum, which had disabled warp.
+            settings.cb3.Checked = True
+            settings.rb5.Checked = True
+            Assert.True(settings.cb6.Enabled)
+            settings.b_toggleoff.PerformClick()
+            Assert.False(settings.rb5.Checked)
+            Assert.True(settings.cb2.Enabled AndAlso settings.cb3.Enabled AndAlso settings.rb2.Enabled)
+            settings.cb6.Checked = True
+            settings.b_toggleoff.PerformClick()
+            Assert.True(settings.cb3.Enabled)
+        Finally
+            close(settings)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub Without_DWM_thumbnails_warp_and_jelly_windows_stay_off_until_they_return()
+        Assert.True(start_fresh())
+        Dim settings As windowSettings = open(False)
+        Try
+            settings.rb2.Checked = True
+            settings.rb8.Checked = True
+            settings.cb3.Checked = True
+            settings.cb3.Checked = False
+            Assert.False(settings.rb5.Enabled OrElse settings.cb6.Enabled)
+            Assert.True(settings.ne3.Visible)
+
+            ' On Windows a colorization or blur change calls update_dwm once thumbnails are back.
+            settings.cb3.Checked = True
+            lib_system_related.is_dwm_thumbnails = True
+            GetType(windowSettings).GetMethod("update_dwm", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(settings, {True})
+            Assert.False(settings.ne3.Visible)
+            Assert.True(settings.ne4.Visible)
+            Assert.True(settings.rb5.Enabled)
+            Assert.False(settings.cb6.Enabled)
+        Finally
+            close(settings)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub The_reload_bar_takes_the_colour_of_a_new_state()
+        Assert.True(start_fresh())
+        Using form As New Form, strip As New ToolStrip, bar As New Controls.ToolStripProgressBar
+            bar.AutoSize = False
+            bar.Size = New Drawing.Size(60, 20)
+            strip.Items.Add(bar)
+            form.Controls.Add(strip)
+            form.Show()
+            bar.Value = 100
+            Dim middle = Function() As Drawing.Color
+                             Using picture As New Drawing.Bitmap(strip.Width, strip.Height)
+                                 strip.DrawToBitmap(picture, New Drawing.Rectangle(Drawing.Point.Empty, strip.Size))
+                                 Return picture.GetPixel(bar.Bounds.X + 30, bar.Bounds.Y + 15)
+                             End Using
+                         End Function
+            Assert.Equal(Drawing.Color.FromArgb(2, 150, 193).ToArgb(), middle().ToArgb())
+            bar.SetProgressState(Controls.ToolStripProgressBar.state.error_red)
+            Assert.Equal(Drawing.Color.FromArgb(237, 81, 109).ToArgb(), middle().ToArgb())
+        End Using
+    End Sub
+End Class

@@ -213,9 +213,10 @@ Friend Class NotifyIcon
     End Sub
 
     ''' <summary>
-    ''' Adds the icon with NIM_ADD (0) and the message, icon and tip flags (1, 2, 4), then sends a
-    ''' second call carrying version 4. This also runs on taskbar_created, putting the icon back
-    ''' after the taskbar is recreated.
+    ''' Adds the icon with NIM_ADD (0) and the message, icon and tip flags (1, 2, 4), plus
+    ''' NIF_SHOWTIP (128), without which version 4 hides the tip, then sends a second call carrying
+    ''' version 4. This also runs on taskbar_created, putting the icon back after the taskbar is
+    ''' recreated.
     ''' </summary>
     Friend Sub CreateIcon()
         If library.lib_system_related.v_nt6p = True Then
@@ -224,7 +225,7 @@ Friend Class NotifyIcon
                 ' The caller keeps ownership of icon and must keep it alive while the tray icon
                 ' exists, since its handle is read again on every taskbar restart.
                 .icon = icon.Handle
-                .flg = 1 Or 2 Or 4
+                .flg = 1 Or 2 Or 4 Or 128
                 .hnd = parent
                 ' message must not be negative, or Convert.ToUInt32 throws.
                 .clbck = Convert.ToUInt32(message)
@@ -281,8 +282,9 @@ Friend Class NotifyIcon
     End Sub
 
     ''' <summary>
-    ''' Replaces the tooltip using NIM_MODIFY (1) with the message and tip flags (1, 4). On the
-    ''' older layout the call is asynchronous, so it returns before the shell applies the change.
+    ''' Replaces the tooltip using NIM_MODIFY (1) with the message and tip flags (1, 4), plus
+    ''' NIF_SHOWTIP (128) on the V4 path. On the older layout the call is asynchronous, so it returns
+    ''' before the shell applies the change.
     ''' </summary>
     Public Sub Description(ByVal value As String)
         ToolTipText = value
@@ -290,7 +292,7 @@ Friend Class NotifyIcon
         If library.lib_system_related.v_nt6p = True Then
             Dim nid_v4 As New notify_icon_dataV4
             With nid_v4
-                .flg = 1 Or 4
+                .flg = 1 Or 4 Or 128
                 .hnd = parent
                 .tooltip = ToolTipText
                 .clbck = Convert.ToUInt32(message)

@@ -47,6 +47,8 @@ Namespace Controls
         Public Sub SetProgressState(ByVal new_state As state)
             If new_state <> Me.progressState Then
                 Me.progressState = new_state
+                ' The cached bitmap holds the old colour, so it is dropped for the next paint.
+                Clean()
                 Me.Invalidate()
             End If
         End Sub
@@ -75,7 +77,8 @@ Namespace Controls
                 Return Me.current_maximum
             End Get
             Set(ByVal value As Integer)
-                ' A negative maximum resets to 100. Any other value is stored unchanged.
+                ' A negative maximum resets to 100. Any other value is stored unchanged, and a
+                ' Value above it is lowered to it.
                 Select Case value
                     Case Is < 0
                         current_maximum = 100
@@ -83,6 +86,7 @@ Namespace Controls
                         current_maximum = value
                     Case Else
                         current_maximum = value
+                        current_value = value
                 End Select
 
                 UpdateRender()
@@ -112,6 +116,7 @@ Namespace Controls
                     Dim used_height As Integer = .Height
                     Dim background_rectangle As Rectangle
 
+                    Clean()
                     Me.rendered_image = New Bitmap(used_width, used_height, Imaging.PixelFormat.Format32bppPArgb)
 
                     Using g As Graphics = Graphics.FromImage(rendered_image)
@@ -128,8 +133,8 @@ Namespace Controls
 
                                 ' The fill length is proportional to Value over Maximum, with
                                 ' integer division truncating. For example, 100 pixels of inner
-                                ' width at Value 25 of 100 fills 25.
-                                used_width = (used_width - DPI_variables.s4) * Me.Value \ Me.Maximum
+                                ' width at Value 25 of 100 fills 25. A Maximum of 0 fills nothing.
+                                used_width = If(Me.Maximum = 0, 0, (used_width - DPI_variables.s4) * Me.Value \ Me.Maximum)
                                 Dim state_rectangle As Rectangle
                                 ' A zero length, from Value 0 or from truncation, skips the fill
                                 ' and the highlight image.

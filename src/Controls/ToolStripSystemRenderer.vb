@@ -13,6 +13,8 @@ Namespace Controls
         Private Shared themed_button_pressed_overlay As New SolidBrush(Color.FromArgb(10, 0, 0, 0))
         Private Shared themed_facecolor As Color = Color.FromArgb(37, 57, 90)
         Private Shared font_more As New Font(usedFont, DPI_variables.f16, FontStyle.Regular, GraphicsUnit.Pixel)
+        ' Each read of a resource decodes a new bitmap, so the background is read once.
+        Private Shared ReadOnly toolstrip_background As Image = My.Resources.toolstrip_background
 
         Public Sub New()
             MyBase.New()
@@ -178,7 +180,7 @@ Namespace Controls
                         ' Stretches a one-pixel column of the image, treated as 30 rows tall, over
                         ' the strip height. For example, a 60-tall strip with bounds Y 20 and
                         ' height 20 reads source rows 10 to 19.
-                        .DrawImage(My.Resources.toolstrip_background, affected_bounds, 0, affected_bounds.Y * 30 \ height, 1, affected_bounds.Height * 30 \ height, GraphicsUnit.Pixel)
+                        .DrawImage(toolstrip_background, affected_bounds, 0, affected_bounds.Y * 30 \ height, 1, affected_bounds.Height * 30 \ height, GraphicsUnit.Pixel)
                     End With
                 End With
             Finally

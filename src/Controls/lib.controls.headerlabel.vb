@@ -63,7 +63,12 @@ Friend Class HeaderLabel
                 t = New Rectangle(library.DPI_variables.s10, 0, w - library.DPI_variables.s20, h)
 
                 ' The Bitmap constructor throws for a zero width or height, so the control must be
-                ' non-empty before rendering.
+                ' non-empty before rendering. A text change renders over an existing buffer, which
+                ' is disposed first.
+                If Not buffer Is Nothing Then
+                    buffer.Dispose()
+                    buffer = Nothing
+                End If
                 buffer = New Drawing.Bitmap(w, h, Imaging.PixelFormat.Format32bppPArgb)
                 Using g As Graphics = Graphics.FromImage(buffer)
                     With g
@@ -86,7 +91,10 @@ Friend Class HeaderLabel
                                 End SyncLock
                             End If
                         Else
-                            .DrawImage(My.Resources.header, 0, 0, w, h)
+                            ' Each read of the resource decodes a new bitmap, disposed once drawn.
+                            Using header As Image = My.Resources.header
+                                .DrawImage(header, 0, 0, w, h)
+                            End Using
                             .CompositingMode = Drawing2D.CompositingMode.SourceOver
                             If hasText Then .DrawString(Text, textFont, textBrush, t, textFormat)
                         End If
@@ -156,7 +164,11 @@ Friend Class HeaderLabel
                 If Not textFormat Is Nothing Then
                     textFormat.Dispose()
                 End If
+                If Not textFont Is Nothing Then
+                    textFont.Dispose()
+                End If
             Finally
+                textFont = Nothing
                 textFormat = Nothing
                 textBrush = Nothing
                 buffer = Nothing

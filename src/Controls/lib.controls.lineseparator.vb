@@ -50,8 +50,9 @@ Friend Class LineSeparator
         End If
     End Sub
     Protected Overrides Sub OnSystemColorsChanged(ByVal e As System.EventArgs)
-        ' Drops the buffer so the next paint redraws it with the current brushes, and Refresh
-        ' repaints at once.
+        ' The cloned brushes keep the old colours, so they are made again. Dropping the buffer
+        ' makes the next paint redraw it with them, and Refresh repaints at once.
+        CreateBrushes()
         If Not buffer Is Nothing Then
             buffer.Dispose()
             buffer = Nothing

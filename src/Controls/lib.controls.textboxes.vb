@@ -68,7 +68,12 @@ Friend Module TextBoxes
                 Marshal.StructureToPtr(tip, lParam, False)
                 ' This send is synchronous, so the buffer is read before the Finally frees it. Any
                 ' failure just shows no balloon.
-                library.SendMessage(handle, &H1503, CType(0, IntPtr), lParam)
+                Try
+                    library.SendMessage(handle, &H1503, CType(0, IntPtr), lParam)
+                Finally
+                    ' Frees the title and text strings that StructureToPtr copied out.
+                    Marshal.DestroyStructure(lParam, GetType(EditBalloonTip))
+                End Try
             Finally
                 Marshal.FreeHGlobal(lParam)
             End Try
@@ -121,6 +126,22 @@ Friend Module TextBoxes
             End Try
         End Sub
 
+        ''' <summary>
+        ''' A new drop-down style recreates the native combo and its edit part, so the edit is
+        ''' looked up again and given the cue once more.
+        ''' </summary>
+        Protected Overrides Sub OnHandleCreated(ByVal e As EventArgs)
+            MyBase.OnHandleCreated(e)
+            Dim cbbi As New ComboBoxInfo
+            Try
+                cbbi.size = Marshal.SizeOf(cbbi)
+                hasEdit = GetComboBoxInfo(Handle, cbbi) AndAlso Not cbbi.itemHandle = IntPtr.Zero
+                editHandle = cbbi.itemHandle
+                If hasEdit AndAlso cueText IsNot Nothing Then SetCueBanner(editHandle, cueText)
+            Catch
+            End Try
+        End Sub
+
         Public Property Cue As String
             Get
                 Return cueText
@@ -156,6 +177,16 @@ Friend Module TextBoxes
             ' Reading Handle creates the native edit now, so cue and balloon messages have a
             ' target.
             editHandle = Me.Handle
+        End Sub
+
+        ''' <summary>
+        ''' Multiline or a border style change recreates the native edit, so the new handle is kept
+        ''' and given the cue once more.
+        ''' </summary>
+        Protected Overrides Sub OnHandleCreated(ByVal e As EventArgs)
+            MyBase.OnHandleCreated(e)
+            editHandle = Handle
+            If cueText IsNot Nothing Then SetCueBanner(editHandle, cueText)
         End Sub
 
         Public Property Cue As String
