@@ -136,7 +136,7 @@ Partial Module library
     ''' <summary>
     ''' The window's alpha: 255 unless it is layered with an alpha of its own.
     ''' </summary>
-    Friend Function is_transparent(ByVal handle As IntPtr) As Byte
+    Friend Function get_opacity(ByVal handle As IntPtr) As Byte
         Dim key, flags As UInt32, alpha As Byte
         If (GetWindowLong(handle, gwl.exstyle) And style_flag.transparent) = 0 Then Return 255
         If GetLayeredWindowAttributes(handle, key, alpha, flags) AndAlso (flags And lib_windows.LWA_ALPHA) <> 0 Then Return alpha

@@ -575,14 +575,14 @@ ReadFile:               '
                                                             End Try
                                                         Case importType.byte
                                                             ' * BITTER
-                                                            Dim typeB4 = New Byte(3) {}
+                                                            Dim length_bytes = New Byte(3) {}
                                                             Dim bit() As Byte
                                                             Try
                                                                 '
                                                                 ' * RETRIEVE ARRAY LENGTH
                                                                 ' The 4-byte length follows the type byte.
-                                                                If fs.Read(typeB4, 0, 4) <> 4 Then Exit Sub
-                                                                count = BitConverter.ToInt32(typeB4, 0)
+                                                                If fs.Read(length_bytes, 0, 4) <> 4 Then Exit Sub
+                                                                count = BitConverter.ToInt32(length_bytes, 0)
                                                                 bit = New Byte(count - 1) {}
                                                                 '
                                                                 ' * RETRIEVE ARRAY PAYLOAD
@@ -593,7 +593,7 @@ ReadFile:               '
                                                                 End If
                                                             Finally
                                                                 bit = Nothing
-                                                                typeB4 = Nothing
+                                                                length_bytes = Nothing
                                                             End Try
                                                         Case importType.double
                                                             ' * BOBBER

@@ -104,7 +104,7 @@ Partial Module library
 
     Friend Class window_information
         Friend position As Rect
-        Friend uses_animations As Boolean
+        Friend default_animations As Boolean
         Private use_animations As Boolean
         Friend visible As Boolean
         Friend initialized As Boolean
@@ -138,8 +138,8 @@ Partial Module library
         Friend Sub restore_default_animation_settings()
             ' This puts back the animation setting read at construction. It does nothing when the
             ' current value already matches.
-            If uses_animations <> use_animations Then
-                use_animations = uses_animations
+            If default_animations <> use_animations Then
+                use_animations = default_animations
                 If lib_system_related.is_dwm Then DWM.Animations(handle, use_animations)
             End If
         End Sub
@@ -162,7 +162,7 @@ Partial Module library
             ' The state and bounds are read before opacity and visibility, so a new instance
             ' always starts with a current position.
             update_position()
-            Me.opacity = is_transparent(handle)
+            Me.opacity = get_opacity(handle)
             ' A zero opacity marks the window as not visible and sets the default to 255 rather
             ' than to zero.
             If Me.opacity <> 0 Then
@@ -173,10 +173,10 @@ Partial Module library
                 Me.default_opacity = 255
             End If
             If lib_system_related.is_dwm Then
-                uses_animations = DWM.Animations(handle)
-                use_animations = uses_animations
+                default_animations = DWM.Animations(handle)
+                use_animations = default_animations
             Else
-                uses_animations = True
+                default_animations = True
                 use_animations = True
             End If
 
@@ -238,8 +238,8 @@ Partial Module library
         Private Shared ReadOnly intptr_minusone As New IntPtr(-1)
         Private Shared ReadOnly point_zero As Point
 
-        Private blnde As blnd
-        Private mhi As IntPtr
+        Private blend As blnd
+        Private form_handle As IntPtr
 
         ''' <summary>
         ''' These flags change only the Z-order. Size and position are kept and the window is not
@@ -260,11 +260,11 @@ Partial Module library
             Me.StartPosition = FormStartPosition.Manual
             ' Reading Handle here creates the window, so the CreateParams above apply from
             ' construction onward.
-            mhi = MyBase.Handle
-            blnde.boc = 0
-            blnde.bfl = 0
-            blnde.af = 1
-            blnde.ca = 255
+            form_handle = MyBase.Handle
+            blend.boc = 0
+            blend.bfl = 0
+            blend.af = 1
+            blend.ca = 255
         End Sub
 
         Protected Overrides Sub OnFormClosing(ByVal e As System.Windows.Forms.FormClosingEventArgs)
@@ -274,34 +274,34 @@ Partial Module library
         End Sub
 
         ''' <summary>
-        ''' This overload also stores the opacity in blnde, so later calls to the one-argument Cast
+        ''' This overload also stores the opacity in blend, so later calls to the one-argument Cast
         ''' keep drawing at that opacity.
         ''' </summary>
         Friend Sub Cast(<Runtime.InteropServices.In()> ByRef img As GDIBitmap, ByVal opacity As Byte)
-            Me.blnde.ca = opacity
+            Me.blend.ca = opacity
             ' The layer is drawn at the form's current Location, with size and source taken from
             ' img. Move the form before casting. img must not be disposed yet, because its mdc is
             ' the source.
-            UpdateLayeredWindow(mhi, Nothing, MyBase.Location, img.Size, img.mdc, Nothing, Nothing, blnde, lib_constants.ULW_ALPHA)
+            UpdateLayeredWindow(form_handle, Nothing, MyBase.Location, img.Size, img.mdc, Nothing, Nothing, blend, lib_constants.ULW_ALPHA)
         End Sub
         Friend Sub Cast(<Runtime.InteropServices.In()> ByRef img As GDIBitmap)
-            UpdateLayeredWindow(mhi, Nothing, MyBase.Location, img.Size, img.mdc, Nothing, Nothing, blnde, lib_constants.ULW_ALPHA)
+            UpdateLayeredWindow(form_handle, Nothing, MyBase.Location, img.Size, img.mdc, Nothing, Nothing, blend, lib_constants.ULW_ALPHA)
         End Sub
 
         Friend Sub ReorderTopMost()
-            SetWindowPos(mhi, intptr_minusone, Nothing, Nothing, Nothing, Nothing, flags)
+            SetWindowPos(form_handle, intptr_minusone, Nothing, Nothing, Nothing, Nothing, flags)
         End Sub
         Friend Sub ReorderAbove(ByVal handle As IntPtr)
-            SetWindowPos(mhi, handle, Nothing, Nothing, Nothing, Nothing, flags)
+            SetWindowPos(form_handle, handle, Nothing, Nothing, Nothing, Nothing, flags)
             ' SetWindowPos puts the first window just below the second. This call drops the
             ' overlay under the target, and the next lifts the target back under the overlay, so
             ' the overlay ends directly above the target.
-            SetWindowPos(handle, mhi, Nothing, Nothing, Nothing, Nothing, flags)
+            SetWindowPos(handle, form_handle, Nothing, Nothing, Nothing, Nothing, flags)
         End Sub
         Friend Sub ReorderBelow(ByVal handle As IntPtr)
             ' One call is enough here, because placing the overlay after the target already puts
             ' it just below the target.
-            SetWindowPos(mhi, handle, Nothing, Nothing, Nothing, Nothing, flags)
+            SetWindowPos(form_handle, handle, Nothing, Nothing, Nothing, Nothing, flags)
         End Sub
     End Class
 
@@ -355,7 +355,7 @@ Partial Module library
             utf8 = 2
         End Enum
 
-        Friend Shared encoding As New System.Text.ASCIIEncoding
+        Friend Shared encoding_ascii As New System.Text.ASCIIEncoding
         Friend Shared encoding_unicode As New System.Text.UnicodeEncoding
         Friend Shared encoding_UTF8 As New System.Text.UTF8Encoding
         Friend Shared encoding_default As System.Text.Encoding = Text.Encoding.Default.Clone
@@ -365,31 +365,31 @@ Partial Module library
         ''' when -1 is a valid value.
         ''' </summary>
         Friend Shared Function readInt32(<Runtime.InteropServices.In()> ByRef stream As IO.Stream, Optional ByVal reverse As Boolean = False) As Int32
-            Dim trejt(3) As Byte
+            Dim bytes(3) As Byte
             Try
-                If stream.Read(trejt, 0, 4) = 4 Then
+                If stream.Read(bytes, 0, 4) = 4 Then
                     ' Without reverse the bytes are read in machine order. On a little-endian
                     ' machine, 01 00 00 00 reads as 1, and with reverse it reads as 16777216.
-                    If reverse Then Array.Reverse(trejt)
-                    Return BitConverter.ToInt32(trejt, 0)
+                    If reverse Then Array.Reverse(bytes)
+                    Return BitConverter.ToInt32(bytes, 0)
                 Else
                     Return -1
                 End If
             Finally
-                trejt = Nothing
+                bytes = Nothing
             End Try
         End Function
         Friend Shared Function readInt16(<Runtime.InteropServices.In()> ByRef stream As IO.Stream, Optional ByVal reverse As Boolean = False) As Int16
-            Dim trejt(1) As Byte
+            Dim bytes(1) As Byte
             Try
-                If stream.Read(trejt, 0, 2) = 2 Then
-                    If reverse Then Array.Reverse(trejt)
-                    Return BitConverter.ToInt16(trejt, 0)
+                If stream.Read(bytes, 0, 2) = 2 Then
+                    If reverse Then Array.Reverse(bytes)
+                    Return BitConverter.ToInt16(bytes, 0)
                 Else
                     Return -1
                 End If
             Finally
-                trejt = Nothing
+                bytes = Nothing
             End Try
         End Function
         ''' <summary>
@@ -397,17 +397,17 @@ Partial Module library
         ''' characters. A length of zero gives an empty string.
         ''' </summary>
         Friend Shared Function readString(<Runtime.InteropServices.In()> ByRef stream As IO.Stream, ByVal length As Int32, Optional ByVal type As encodingType = encodingType.system, Optional ByVal reverse As Boolean = False) As String
-            Dim trejt(length - 1) As Byte
+            Dim bytes(length - 1) As Byte
             Try
-                If stream.Read(trejt, 0, length) = length Then
-                    If reverse Then Array.Reverse(trejt)
+                If stream.Read(bytes, 0, length) = length Then
+                    If reverse Then Array.Reverse(bytes)
                     Select Case type
                         Case encodingType.system
-                            Return encoding_unicode.GetString(trejt, 0, length)
+                            Return encoding_unicode.GetString(bytes, 0, length)
                         Case encodingType.ascii
-                            Return encoding.GetString(trejt, 0, length)
+                            Return encoding_ascii.GetString(bytes, 0, length)
                         Case encodingType.utf8
-                            Return encoding_UTF8.GetString(trejt, 0, length)
+                            Return encoding_UTF8.GetString(bytes, 0, length)
                     End Select
                     ' Any other encoding value returns Nothing after the bytes have already been
                     ' consumed.
@@ -416,24 +416,24 @@ Partial Module library
                     Return Nothing
                 End If
             Finally
-                trejt = Nothing
+                bytes = Nothing
             End Try
         End Function
         ''' <summary>
         ''' On any failure result is left unchanged and False is returned.
         ''' </summary>
         Friend Shared Function tryReadString(<Runtime.InteropServices.In()> ByRef stream As IO.Stream, ByVal length As Int32, <Runtime.InteropServices.Out()> ByRef result As String, Optional ByVal type As encodingType = encodingType.system, Optional ByVal reverse As Boolean = False) As Boolean
-            Dim trejt(length - 1) As Byte
+            Dim bytes(length - 1) As Byte
             Try
-                If stream.Read(trejt, 0, length) = length Then
-                    If reverse Then Array.Reverse(trejt)
+                If stream.Read(bytes, 0, length) = length Then
+                    If reverse Then Array.Reverse(bytes)
                     Select Case type
                         Case encodingType.system
-                            result = encoding_unicode.GetString(trejt, 0, length)
+                            result = encoding_unicode.GetString(bytes, 0, length)
                         Case encodingType.ascii
-                            result = encoding.GetString(trejt, 0, length)
+                            result = encoding_ascii.GetString(bytes, 0, length)
                         Case encodingType.utf8
-                            result = encoding_UTF8.GetString(trejt, 0, length)
+                            result = encoding_UTF8.GetString(bytes, 0, length)
                         Case Else
                             Return False
                     End Select
@@ -442,103 +442,103 @@ Partial Module library
                     Return False
                 End If
             Finally
-                trejt = Nothing
+                bytes = Nothing
             End Try
         End Function
 
         Friend Shared Function tryReadInt32(<Runtime.InteropServices.In()> ByRef stream As IO.Stream, <Runtime.InteropServices.Out()> ByRef result As Int32, Optional ByVal reverse As Boolean = False) As Boolean
-            Dim trejt(3) As Byte
+            Dim bytes(3) As Byte
             Try
-                If stream.Read(trejt, 0, 4) = 4 Then
-                    If reverse Then Array.Reverse(trejt)
-                    result = BitConverter.ToInt32(trejt, 0)
+                If stream.Read(bytes, 0, 4) = 4 Then
+                    If reverse Then Array.Reverse(bytes)
+                    result = BitConverter.ToInt32(bytes, 0)
                     Return True
                 Else
                     Return False
                 End If
             Finally
-                trejt = Nothing
+                bytes = Nothing
             End Try
         End Function
         Friend Shared Function tryReadUInt32(<Runtime.InteropServices.In()> ByRef stream As IO.Stream, <Runtime.InteropServices.Out()> ByRef result As UInt32, Optional ByVal reverse As Boolean = False) As Boolean
-            Dim trejt(3) As Byte
+            Dim bytes(3) As Byte
             Try
-                If stream.Read(trejt, 0, 4) = 4 Then
-                    If reverse Then Array.Reverse(trejt)
-                    result = BitConverter.ToUInt32(trejt, 0)
+                If stream.Read(bytes, 0, 4) = 4 Then
+                    If reverse Then Array.Reverse(bytes)
+                    result = BitConverter.ToUInt32(bytes, 0)
                     Return True
                 Else
                     Return False
                 End If
             Finally
-                trejt = Nothing
+                bytes = Nothing
             End Try
         End Function
         Friend Shared Function tryReadInt16(<Runtime.InteropServices.In()> ByRef stream As IO.Stream, <Runtime.InteropServices.Out()> ByRef result As Int16, Optional ByVal reverse As Boolean = False) As Boolean
-            Dim trejt(1) As Byte
+            Dim bytes(1) As Byte
             Try
-                If stream.Read(trejt, 0, 2) = 2 Then
-                    If reverse Then Array.Reverse(trejt)
-                    result = BitConverter.ToInt16(trejt, 0)
+                If stream.Read(bytes, 0, 2) = 2 Then
+                    If reverse Then Array.Reverse(bytes)
+                    result = BitConverter.ToInt16(bytes, 0)
                     Return True
                 Else
                     Return False
                 End If
             Finally
-                trejt = Nothing
+                bytes = Nothing
             End Try
         End Function
         Friend Shared Function tryReadUInt16(<Runtime.InteropServices.In()> ByRef stream As IO.Stream, <Runtime.InteropServices.Out()> ByRef result As UInt16, Optional ByVal reverse As Boolean = False) As Boolean
-            Dim trejt(1) As Byte
+            Dim bytes(1) As Byte
             Try
-                If stream.Read(trejt, 0, 2) = 2 Then
-                    If reverse Then Array.Reverse(trejt)
-                    result = BitConverter.ToUInt16(trejt, 0)
+                If stream.Read(bytes, 0, 2) = 2 Then
+                    If reverse Then Array.Reverse(bytes)
+                    result = BitConverter.ToUInt16(bytes, 0)
                     Return True
                 Else
                     Return False
                 End If
             Finally
-                trejt = Nothing
+                bytes = Nothing
             End Try
         End Function
         Friend Shared Function tryReadInt64(<Runtime.InteropServices.In()> ByRef stream As IO.Stream, <Runtime.InteropServices.Out()> ByRef result As Int64, Optional ByVal reverse As Boolean = False) As Boolean
-            Dim trejt(7) As Byte
+            Dim bytes(7) As Byte
             Try
-                If stream.Read(trejt, 0, 8) = 8 Then
-                    If reverse Then Array.Reverse(trejt)
-                    result = BitConverter.ToInt64(trejt, 0)
+                If stream.Read(bytes, 0, 8) = 8 Then
+                    If reverse Then Array.Reverse(bytes)
+                    result = BitConverter.ToInt64(bytes, 0)
                     Return True
                 Else
                     Return False
                 End If
             Finally
-                trejt = Nothing
+                bytes = Nothing
             End Try
         End Function
         Friend Shared Function tryReadDouble(<Runtime.InteropServices.In()> ByRef stream As IO.Stream, <Runtime.InteropServices.Out()> ByRef result As Double, Optional ByVal reverse As Boolean = False) As Boolean
-            Dim trejt(7) As Byte
+            Dim bytes(7) As Byte
             Try
-                If stream.Read(trejt, 0, 8) = 8 Then
-                    If reverse Then Array.Reverse(trejt)
-                    result = BitConverter.ToDouble(trejt, 0)
+                If stream.Read(bytes, 0, 8) = 8 Then
+                    If reverse Then Array.Reverse(bytes)
+                    result = BitConverter.ToDouble(bytes, 0)
                     Return True
                 Else
                     Return False
                 End If
             Finally
-                trejt = Nothing
+                bytes = Nothing
             End Try
         End Function
 
         Friend Shared Function write(<Runtime.InteropServices.In()> ByRef stream As IO.Stream, ByVal value As Int32) As Boolean
-            Dim trejt() As Byte
+            Dim bytes() As Byte
             Try
-                trejt = BitConverter.GetBytes(value)
+                bytes = BitConverter.GetBytes(value)
                 ' The Int32 is written in machine byte order, with no reverse option.
-                stream.Write(trejt, 0, 4)
+                stream.Write(bytes, 0, 4)
             Finally
-                trejt = Nothing
+                bytes = Nothing
             End Try
             Return True
         End Function
@@ -558,9 +558,9 @@ Partial Module library
                         ReDim bufor(pcount - 1)
                         pcount = encoding_unicode.GetBytes(text, 0, length, bufor, 0)
                     Case encodingType.ascii
-                        pcount = encoding.GetMaxByteCount(length)
+                        pcount = encoding_ascii.GetMaxByteCount(length)
                         ReDim bufor(pcount - 1)
-                        pcount = encoding.GetBytes(text, 0, length, bufor, 0)
+                        pcount = encoding_ascii.GetBytes(text, 0, length, bufor, 0)
                     Case encodingType.utf8
                         pcount = encoding_UTF8.GetMaxByteCount(length)
                         ReDim bufor(pcount - 1)
@@ -581,11 +581,11 @@ Partial Module library
             Return False
         End Function
         Public Shared Function writeString(<Runtime.InteropServices.In()> ByRef stream As IO.Stream, <Runtime.InteropServices.In()> ByRef text As String, Optional ByVal type As encodingType = encodingType.system, Optional ByVal reverse As Boolean = False, Optional ByVal pascal As Boolean = False) As Boolean
-            Dim szrujt() As Byte
+            Dim buffer() As Byte
             Try
-                Return writeStringHelper(szrujt, stream, text, type, reverse, pascal)
+                Return writeStringHelper(buffer, stream, text, type, reverse, pascal)
             Finally
-                szrujt = Nothing
+                buffer = Nothing
             End Try
         End Function
     End Class
@@ -626,11 +626,11 @@ Partial Module library
             Try
                 Dim maksi As Int32 = data.Count - 1
                 For i = 0 To maksi
-                    Dim buf As String = data.Keys(i)
-                    If buf.StartsWith(by_key) Then
+                    Dim key As String = data.Keys(i)
+                    If key.StartsWith(by_key) Then
                         Dim val As Object = data.Values(i)
                         If TypeOf val Is Type Then
-                            result.Put(buf.Substring(length), DirectCast(val, Type))
+                            result.Put(key.Substring(length), DirectCast(val, Type))
                         End If
                     End If
                 Next
@@ -646,13 +646,13 @@ Partial Module library
             Try
                 Dim maksi As Int32 = data.Count - 1
                 For i = 0 To maksi
-                    Dim buf As String = data.Keys(i)
-                    If buf.EndsWith(by_key) Then
+                    Dim key As String = data.Keys(i)
+                    If key.EndsWith(by_key) Then
                         Dim val As Object = data.Values(i)
                         If TypeOf val Is Type Then
                             ' The suffix is cut off the end: "opacity.win" with ".win" gives
                             ' "opacity".
-                            result.Put(buf.Substring(0, buf.Length - length), DirectCast(val, Type))
+                            result.Put(key.Substring(0, key.Length - length), DirectCast(val, Type))
                         End If
                     End If
                 Next

@@ -67,14 +67,14 @@ Partial Module library
         End Try
     End Sub
     ''' <summary>
-    ''' The lookup key is nshsP4(value), not value itself. When nothing is loaded or the key is
+    ''' The lookup key is translation_key(value), not value itself. When nothing is loaded or the key is
     ''' missing, value is returned unchanged.
     ''' </summary>
     Public Function get_translation(ByVal value As String) As String
         If loaded_language Then
             Dim translated As String
             Try
-                If language_translation.TryGetValue(nshsP4(value), translated) Then
+                If language_translation.TryGetValue(translation_key(value), translated) Then
                     Return translated
                 End If
             Finally
@@ -87,12 +87,12 @@ Partial Module library
     ''' The key a text is stored under: the text with its white space trimmed and runs of it
     ''' folded into one space, so the same text always gives the same key.
     ''' </summary>
-    Friend Function nshsP4(ByVal value As String) As String
+    Friend Function translation_key(ByVal value As String) As String
         Return String.Join(" ", value.Split(DirectCast(Nothing, Char()), StringSplitOptions.RemoveEmptyEntries))
     End Function
     ''' <summary>
     ''' Reads a language file, a root element holding one element per text:
-    ''' &lt;text source="English text"&gt;translated text&lt;/text&gt;. Keys are nshsP4(source);
+    ''' &lt;text source="English text"&gt;translated text&lt;/text&gt;. Keys are translation_key(source);
     ''' the first translation of a text is kept.
     ''' </summary>
     Friend Function pattern_data_process(ByVal content As String) As Dictionary(Of String, String)
@@ -100,7 +100,7 @@ Partial Module library
         Dim parsed As New Dictionary(Of String, String)
         document.LoadXml(content)
         For Each entry As XmlElement In document.DocumentElement.SelectNodes("*[@source]")
-            Dim key As String = nshsP4(entry.GetAttribute("source"))
+            Dim key As String = translation_key(entry.GetAttribute("source"))
             If Not parsed.ContainsKey(key) Then parsed.Add(key, entry.InnerText)
         Next
         Return parsed
@@ -209,8 +209,8 @@ Partial Module library
     ''' Failures in the first three assignments are ignored and the remaining settings are still
     ''' applied. The request object is only modified, never replaced.
     ''' </summary>
-    Private Sub download_supportive_second(<[In]> ByRef ns As Net.HttpWebRequest, Optional ByVal allow_cache As Boolean = False)
-        With ns
+    Private Sub download_supportive_second(<[In]> ByRef request As Net.HttpWebRequest, Optional ByVal allow_cache As Boolean = False)
+        With request
             Try
                 .CookieContainer = cookie_jar
                 If Not allow_cache Then
@@ -224,7 +224,7 @@ Partial Module library
             ' callers turn into False.
             .MaximumAutomaticRedirections = 2
             ' The request's own address is sent as Referer.
-            .Referer = ns.RequestUri.AbsoluteUri
+            .Referer = request.RequestUri.AbsoluteUri
             .KeepAlive = False
             .UseDefaultCredentials = True
             ' 30 000 ms, i.e. 30 seconds, for GetResponse and GetRequestStream.
