@@ -1150,18 +1150,16 @@ Partial Module library
       Dim processes As List(Of UInt32) = New List(Of UInt32)(4)
       Try
         For Each process As Process In System.Diagnostics.Process.GetProcesses()
-          Dim p As Process = process
           Try
             ' MainModule throws for processes that cannot be opened, such as system processes or
             ' those of another bitness. The empty Catch skips those processes. String.Equals is an
             ' ordinal, case-sensitive match, so the path must match exactly.
-            If p.MainModule.FileName.Equals(executable_path) _
-            Then processes.Add(CType(p.Id, UInt32))
+            If process.MainModule.FileName.Equals(executable_path) _
+            Then processes.Add(CType(process.Id, UInt32))
           Catch
           End Try
           ' Every Process from GetProcesses is disposed, whether or not it matched.
-          p.Dispose()
-          p = Nothing
+          process.Dispose()
         Next
         If Me.try_get_processes_handles(processes, windows) _
         Then Return True Else Return False

@@ -1112,8 +1112,6 @@ Partial Public Class ConcurrentMultiDictionary(Of TKey1, TKey2, TValue)
     ''' Removes the element at the specified <paramref name="index"/>
     ''' </summary> 
     Public Function RemoveAt(ByVal index As Integer) As Boolean
-        Dim Value As Boolean
-
         ' The last entry moves into the freed index, so entry order is not kept and an index
         ' previously found for the last entry no longer points to it. index must be below Count
         ' before the call.
@@ -1125,9 +1123,8 @@ Partial Public Class ConcurrentMultiDictionary(Of TKey1, TKey2, TValue)
             Keys1(index) = Keys1(Count)
             Keys2(index) = Keys2(Count)
         End If
-        Value = True
 
-        Return Value
+        Return True
     End Function
 
 End Class

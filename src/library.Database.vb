@@ -47,7 +47,7 @@ Partial Module library
                     With fs
                         ' This marker is the byte the constructor checks to choose the current
                         ' format.
-                        .WriteByte(125)
+                        .WriteByte(database_version3)
                         For i As Int32 = 0 To count
                             obj = data.Values(i)
                             ' Each entry is the key string, then a count byte, then the
@@ -482,7 +482,7 @@ ReadFile:               '
                                 Case -1
                                     ' An empty file loads nothing.
                                     Exit Sub
-                                Case 125
+                                Case database_version3
                                     '
                                     ' *** IMPORT PREVIOUS VERSION DATABASE (FROM CURRENT VERSION)
                                     Try
@@ -507,35 +507,35 @@ ReadFile:               '
                                                     ' designation expresses the import logic, tree semaphore.
                                                     Select Case fs.ReadByte()
                                                         Case importType.boolean
-                                                            ' * BLITISH
+                                                            ' * BOOLEAN
                                                             If TryImportBoolean(fs, result) = False Then Exit Sub
                                                         Case importType.byte
                                                             '
-                                                            ' * BITTER
+                                                            ' * BYTE
                                                             If TryImportByte(length, fs, result) = False Then Exit Sub
                                                         Case importType.double
                                                             '
-                                                            ' * BOBBER
+                                                            ' * DOUBLE
                                                             If stream_functions.tryReadDouble(fs, result, False) = False Then Exit Sub
                                                         Case importType.int16
                                                             '
-                                                            ' * IINT16
+                                                            ' * INT16
                                                             If stream_functions.tryReadInt16(fs, result, False) = False Then Exit Sub
                                                         Case importType.int32
                                                             '
-                                                            ' * IINT32
+                                                            ' * INT32
                                                             If stream_functions.tryReadInt32(fs, result, False) = False Then Exit Sub
                                                         Case importType.int64
                                                             '
-                                                            ' * IINT64
+                                                            ' * INT64
                                                             If stream_functions.tryReadInt64(fs, result, False) = False Then Exit Sub
                                                         Case importType.string
                                                             '
-                                                            ' * STRINGER
+                                                            ' * STRING
                                                             If TryImportString(length, fs, result) = False Then Exit Sub
                                                         Case importType.rectangle
                                                             '
-                                                            ' * RECTENGLER
+                                                            ' * RECTANGLE
                                                             If TryImportRectangle(fs, result) = False Then Exit Sub
                                                         Case importType.empty
                                                             '
@@ -563,7 +563,7 @@ ReadFile:               '
                                                     ' * DESIGNATION
                                                     Select Case fs.ReadByte()
                                                         Case importType.boolean
-                                                            ' * BLITISH
+                                                            ' * BOOLEAN
                                                             Dim bol(count) As Boolean
                                                             Try
                                                                 For i = 0 To count
@@ -574,7 +574,7 @@ ReadFile:               '
                                                                 bol = Nothing
                                                             End Try
                                                         Case importType.byte
-                                                            ' * BITTER
+                                                            ' * BYTE
                                                             Dim length_bytes = New Byte(3) {}
                                                             Dim bit() As Byte
                                                             Try
@@ -596,19 +596,19 @@ ReadFile:               '
                                                                 length_bytes = Nothing
                                                             End Try
                                                         Case importType.double
-                                                            ' * BOBBER
+                                                            ' * DOUBLE
                                                             If ArrayImportHelperDouble(count, fs, result) = False Then Exit Sub
                                                         Case importType.int16
-                                                            ' * IINT16
+                                                            ' * INT16
                                                             If ArrayImportHelperInt16(count, fs, result) = False Then Exit Sub
                                                         Case importType.int32
-                                                            ' * IINT32
+                                                            ' * INT32
                                                             If ArrayImportHelperInt32(count, fs, result) = False Then Exit Sub
                                                         Case importType.int64
-                                                            ' * IINT64
+                                                            ' * INT64
                                                             If ArrayImportHelperInt64(count, fs, result) = False Then Exit Sub
                                                         Case importType.string
-                                                            ' * X3 TRINGER
+                                                            ' * STRING
                                                             Dim bst(count) As String
                                                             Try
                                                                 For i = 0 To count
@@ -619,7 +619,7 @@ ReadFile:               '
                                                                 bst = Nothing
                                                             End Try
                                                         Case importType.rectangle
-                                                            ' * RECTANGULAR
+                                                            ' * RECTANGLE
                                                             Dim brc(count) As System.Drawing.Rectangle
                                                             Try
                                                                 For i = 0 To count
@@ -651,7 +651,7 @@ ReadFile:               '
                                     End Try
                                 ' Each value is kept as text and typed by StringImportParser,
                                 ' the same as plain-text values.
-                                Case 124
+                                Case database_version2
                                     '
                                     ' *** IMPORT PREVIOUS VERSION DATABASE (FROM PREVIOUS GALROLIX VERSIONS)
                                     Dim value As String = Nothing

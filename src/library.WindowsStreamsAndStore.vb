@@ -51,7 +51,7 @@ Partial Module library
             Try
                 ' A window is kept only when every bit of window_style is set in its style, not
                 ' just some of them.
-                If (GetWindowLong(hnd, -16) And window_style) = window_style Then
+                If (GetWindowLong(hnd, gwl.style) And window_style) = window_style Then
                     Dim obj_handle = Runtime.InteropServices.GCHandle.FromIntPtr(prm)
                     With DirectCast(obj_handle.Target, Generic.List(Of IntPtr))
                         .Add(hnd)
@@ -66,7 +66,7 @@ Partial Module library
         End Function
         Private Shared Function EnumProcProcessFilter(ByVal hnd As IntPtr, ByVal prm As IntPtr) As Boolean
             Try
-                If (GetWindowLong(hnd, -16) And window_style) = window_style Then
+                If (GetWindowLong(hnd, gwl.style) And window_style) = window_style Then
                     Dim obj_handle = Runtime.InteropServices.GCHandle.FromIntPtr(prm)
                     With DirectCast(obj_handle.Target, processWindowsPack)
                         Dim app_id As UInt32

@@ -113,14 +113,12 @@ Partial Module library
     Friend Function language_change(ByVal value As String) As Boolean
         If MsgBox("Application language is to be changed." & vbCrLf & vbCrLf & "Continue?", MsgBoxStyle.YesNo, "Change language?") = MsgBoxResult.Yes Then
             MsgBox("Application language was changed." & vbCrLf & vbCrLf & "Changes will be applied after application restart.", MsgBoxStyle.OkOnly, "Language Changed")
-            Dim db As lib_database = database
             If String.IsNullOrEmpty(value) Then
-                db.drop("lang")
+                database.drop("lang")
             Else
-                db.[set](Of String)("lang", value)
+                database.[set](Of String)("lang", value)
             End If
-            db.save()
-            db = Nothing
+            database.save()
             Return True
         End If
         Return False
@@ -358,13 +356,13 @@ Partial Module library
         ' Textual presentation
         Public Function toString() As String
             ' Format is Left:Top:Width:Height, e.g. "10:20:30:40".
-            Return CStr(Left) _
+            Return Left _
                    & ":" _
-                   & CStr(Top) _
+                   & Top _
                    & ":" _
-                   & CStr(Width) _
+                   & Width _
                    & ":" _
-                   & CStr(Height)
+                   & Height
         End Function
 #End Region
 
@@ -588,7 +586,7 @@ Partial Module library
         ''' </summary>
         Friend Sub New(ByVal flags As WTA_flags)
             Me.flags = flags
-            Me.mask = CInt(flags)
+            Me.mask = flags
         End Sub
         Friend flags As WTA_flags
         Friend mask As Integer
@@ -782,7 +780,7 @@ Partial Module library
                 r = color.R
                 g = color.G
                 b = color.B
-                h = CInt(CInt(color.GetHue * 255.0F) \ 360)
+                h = CInt(color.GetHue * 255.0F) \ 360
                 s = CInt(color.GetSaturation * 255.0F)
                 v = (r + g + b) \ 3
             End Sub
