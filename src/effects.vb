@@ -852,7 +852,7 @@ Partial Module effects
 		Private Const angle_increment As Single = 9
 		Private Const angle_minimum_steps As Integer = 10
 		Private Const angle_minimum_steps_array As Integer = angle_minimum_steps - 1
-		Private Const angle_maximum_particleting_step As Integer = angle_minimum_steps >> 1
+		Private Const angle_maximum_step As Integer = angle_minimum_steps >> 1
 		Private Const angle_array_steps As Integer = 14
 		Private Const particle_side_width_half As Single = particle_side_width >> 1
 		Private Const particle_diagonal_width As Integer = 40
@@ -861,8 +861,8 @@ Partial Module effects
 		Private Const scale_decrease As Single = 0.02
 
 		Private Shared bitmap_particles() As GDIBitmap
-		Private Shared calculations1() As Byte
-		Private Shared calculations2() As Integer
+		Private Shared frame_alpha() As Byte
+		Private Shared frame_drop() As Integer
 
 		Private Class particle
 			Private particle_display As display
@@ -909,15 +909,15 @@ Partial Module effects
 					Return True
 				End If
 				With particle_display
-					' Step indexes both the particle bitmaps and the 10-entry calculations tables.
+					' Step indexes both the particle bitmaps and the 10-entry frame_alpha and frame_drop tables.
 					' The Step = 10 test above ends the particle before an index past 9 is read.
-					.Cast(bitmap_particles([Step]), calculations1([Step]))
+					.Cast(bitmap_particles([Step]), frame_alpha([Step]))
 					temp = (Speed * Time)
 					' Distance is Speed * Time / 100 with Time growing 30 per frame. Speed 5 at
-					' Time 60 moves the particle 3 px along the throw angle, and calculations2
+					' Time 60 moves the particle 3 px along the throw angle, and frame_drop
 					' adds a small downward drop.
 					x = sx - CInt((temp * System.Math.Cos(ThrowAngle)) \ &H64)
-					y = sy + CInt((temp * System.Math.Sin(ThrowAngle)) \ &H64) + calculations2([Step])
+					y = sy + CInt((temp * System.Math.Sin(ThrowAngle)) \ &H64) + frame_drop([Step])
 					Time += animation_fps_sleep
 					.SetDesktopLocation(x, y)
 				End With
@@ -966,7 +966,7 @@ Partial Module effects
 			' Particles are spawned only on moves, never on resizes, and only while fewer than 32
 			' are alive.
 			If Not size AndAlso particlesCount < maximum_particles Then
-				Dim start_X, start_Y, offsetX, hypotenuse As Integer
+				Dim start_X, start_Y, offsetX, offsetY As Integer
 				Try
 					' The spawn point lies on or just outside the trailing side of the window, up
 					' to 40 px out, depending on the direction of the move.
@@ -1019,14 +1019,14 @@ Partial Module effects
 						End If
 					End If
 					offsetX = window.position.Left - previous_position.Left
-					hypotenuse = (window.position.Top - previous_position.Top)
+					offsetY = (window.position.Top - previous_position.Top)
 					With particles
 						If .Aquire() Then
 							particlesCount += 1
 							' Speed is sqrt((dx² + dy²) / 2), and the particle constructor clamps
 							' it to 5. A move of dx 3, dy 4 gives sqrt(12.5), which rounds to 4.
 							' The angle is the direction of the move.
-							.Put(New particle(start_X, start_Y, window.handle, CInt(Math.Sqrt((Math.Pow(offsetX, 2) + Math.Pow(hypotenuse, 2)) / 2)), Math.Atan2(hypotenuse, offsetX)))
+							.Put(New particle(start_X, start_Y, window.handle, CInt(Math.Sqrt((Math.Pow(offsetX, 2) + Math.Pow(offsetY, 2)) / 2)), Math.Atan2(offsetY, offsetX)))
 							.Updated()
 							.Release()
 						End If
@@ -1035,7 +1035,7 @@ Partial Module effects
 					start_X = 0
 					start_Y = 0
 					offsetX = 0
-					hypotenuse = 0
+					offsetY = 0
 				End Try
 			End If
 		End Sub
@@ -1052,8 +1052,8 @@ Partial Module effects
 			Dim temp As Integer
 			Dim counter As Double
 			Try
-				calculations2 = New Integer(animation_fps_steps - 1) {}
-				calculations1 = New Byte(animation_fps_steps - 1) {}
+				frame_drop = New Integer(animation_fps_steps - 1) {}
+				frame_alpha = New Byte(animation_fps_steps - 1) {}
 				' angle_array_steps is 14, so the array and the loop below hold 15 frames, each
 				' rotated a further 9 degrees and scaled 0.02 smaller than the last.
 				bitmap_particles = New GDIBitmap(angle_array_steps) {}
@@ -1084,10 +1084,10 @@ Partial Module effects
 				counter = 0
 				For i As Integer = 0 To animation_fps_steps - 1
 					' One alpha per frame, taken from the curve at 0, 0.1, ... 0.9.
-					calculations1(i) = CByte(&HFF * lib_animate.cubic_bezier(counter, lib_animate.curve_shape.reverse_parabole))
+					frame_alpha(i) = CByte(&HFF * lib_animate.cubic_bezier(counter, lib_animate.curve_shape.reverse_parabole))
 					' A quadratic drop: temp grows 30 per frame, so frames 0-4 give 0 px, frame 5
 					' gives 22500 \ 20000 = 1 px, and frame 9 gives 72900 \ 20000 = 3 px.
-					calculations2(i) = ((temp ^ 2) \ &H4E20)
+					frame_drop(i) = ((temp ^ 2) \ &H4E20)
 					temp += particle_side_width
 					counter += animation_fps_step
 				Next
@@ -1116,8 +1116,8 @@ Partial Module effects
 				particles = Nothing
 				thread_animation = Nothing
 				bitmap_particles = Nothing
-				calculations1 = Nothing
-				calculations2 = Nothing
+				frame_alpha = Nothing
+				frame_drop = Nothing
 			End Try
 			MyBase.Finalize()
 		End Sub
@@ -1792,10 +1792,10 @@ Partial Module effects
 				' (thumbnail visible) and the drag was a move. Otherwise clear() just discards the
 				' thumbnail.
 				If (Not is_thumbnail_hidden AndAlso Not size) Then
-					Dim newOldX, TransitionX, calculateX As Integer
+					Dim cursorX, TransitionX, cursorOffsetX As Integer
 					Dim cursorPosition As Point
 					Dim cursor_on_thumbnail As Boolean
-					Dim oldRectPosX, convert, oldWinPosX, oldX, workX As Integer
+					Dim thumbnailX, shift, windowX, oldX, workX As Integer
 					Try
 						If window.position.Left < bounds.Left Then
 							oldX = bounds.Width + window.position.Left
@@ -1823,41 +1823,41 @@ Partial Module effects
 						End If
 
 						GetCursorPos(cursorPosition)
-						calculateX = (cursorPosition.X - window.position.Left)
+						cursorOffsetX = (cursorPosition.X - window.position.Left)
 						' Eleven frames (0 to 1 in steps of 0.1), 30 ms apart, take about 330 ms.
 						For i As Double = 0 To 1 Step animation_fps_step
-							convert = CInt(TransitionX * lib_animate.cubic_bezier(i, lib_animate.curve_shape.easy_out))
-							oldWinPosX = window.position.Left - convert
-							oldRectPosX = oldX - convert
+							shift = CInt(TransitionX * lib_animate.cubic_bezier(i, lib_animate.curve_shape.easy_out))
+							windowX = window.position.Left - shift
+							thumbnailX = oldX - shift
 							' The cursor keeps its offset from the window's left edge. Once that
 							' point would leave bounds, the cursor jumps to follow the thumbnail
 							' on the other side instead.
 							If cursor_on_thumbnail Then
-								newOldX = oldRectPosX + calculateX
+								cursorX = thumbnailX + cursorOffsetX
 							Else
-								newOldX = oldWinPosX + calculateX
-								If newOldX < bounds.Left OrElse newOldX > bounds.Right Then
+								cursorX = windowX + cursorOffsetX
+								If cursorX < bounds.Left OrElse cursorX > bounds.Right Then
 									cursor_on_thumbnail = True
-									newOldX = oldRectPosX + calculateX
+									cursorX = thumbnailX + cursorOffsetX
 								End If
 							End If
-							move(window.handle, oldWinPosX, window.position.Top)
-							thumbnail.set_position(oldRectPosX, window.position.Top)
-							SetCursorPos(newOldX, cursorPosition.Y)
+							move(window.handle, windowX, window.position.Top)
+							thumbnail.set_position(thumbnailX, window.position.Top)
+							SetCursorPos(cursorX, cursorPosition.Y)
 							Thread.Sleep(animation_fps_sleep)
 						Next
 
-						SetCursorPos(workX + calculateX, cursorPosition.Y)
+						SetCursorPos(workX + cursorOffsetX, cursorPosition.Y)
 						move(window.handle, workX, window.position.Top)
 					Finally
-						oldRectPosX = 0
-						oldWinPosX = 0
-						newOldX = 0
+						thumbnailX = 0
+						windowX = 0
+						cursorX = 0
 						oldX = 0
 						TransitionX = 0
-						calculateX = 0
+						cursorOffsetX = 0
 						workX = 0
-						convert = 0
+						shift = 0
 						cursorPosition = Nothing
 						cursor_on_thumbnail = False
 					End Try
@@ -2185,7 +2185,7 @@ Partial Module effects
 					Dim cp As CreateParams = MyBase.CreateParams
 					' The overlay passes clicks through, never takes focus, stays off the taskbar
 					' and is layered so its alpha can be animated.
-					cp.ExStyle = style_flag.background Or style_flag.clickthrough Or style_flag.noactivate Or style_flag.transparent
+					cp.ExStyle = style_flag.tool_window Or style_flag.clickthrough Or style_flag.noactivate Or style_flag.layered
 					Return cp
 				End Get
 			End Property

@@ -26,7 +26,7 @@ Partial Module library
         Private Shared ReadOnly window_position_type As Type = GetType(WindowPosition)
         Private Const position_flags_static As Integer = &H214 'SWP_NOZORDER Or SWP_NOACTIVATE Or SWP_NOOWNERZORDER
         Private Shared ReadOnly intptr_minus_one As New IntPtr(-1)
-        Private Const build_year As Integer = 14 'WM_GETTEXTLENGTH
+        Private Const WM_GETTEXTLENGTH As Integer = 14
 
         <Runtime.InteropServices.DllImport("Magnification.dll")> Private Shared Function MagInitialize() As Boolean
         End Function
@@ -43,7 +43,7 @@ Partial Module library
 
         ''' <summary>
         ''' Starts the capture once: the WPF context, MagInitialize, the two magnifiers and
-        ''' CaptureMutex, which sets isInitialized when they and the backdrops are up. Backdrops
+        ''' capture_loop, which sets isInitialized when they and the backdrops are up. Backdrops
         ''' and magnifiers lie to the right of the virtual screen, out of sight.
         ''' </summary>
         Friend Shared Sub initialize()
@@ -79,7 +79,7 @@ Partial Module library
                 asynchronousMagnifierWhite.Show()
                 asynchronousMagnifierBlack.Show()
             End If
-            Dim capture As New Threading.Thread(AddressOf CaptureMutex)
+            Dim capture As New Threading.Thread(AddressOf capture_loop)
             capture.IsBackground = True
             capture.Start()
         End Sub
@@ -200,7 +200,7 @@ Partial Module library
                 ' Each backdrop gives one frame per capture. Later callbacks are ignored until
                 ' captureThumbnail sets the flag again.
                 capturingBlack = False
-                ' Whichever of the two callbacks finishes second signals captured, so CaptureMutex
+                ' Whichever of the two callbacks finishes second signals captured, so capture_loop
                 ' only runs once both buffers hold the same thumbnail.
                 If Not capturingWhite Then
                     captured.Set()
@@ -209,7 +209,7 @@ Partial Module library
         End Sub
         <Security.SecurityTreatAsSafe> _
         <Security.SuppressUnmanagedCodeSecurity> _
-        Private Shared Sub CaptureMutex()
+        Private Shared Sub capture_loop()
             ' Blocks until both magnifier windows have been shown; OnShown sets this after the
             ' second one.
             magnifiersSynchronization.WaitOne()
@@ -280,7 +280,7 @@ Partial Module library
         <Security.SecurityTreatAsSafe> _
         <Security.SuppressUnmanagedCodeSecurity> _
         Friend Shared Function captureThumbnail(ByRef thumbnail As thumbnail) As Boolean
-            ' Only one capture is in flight at a time. CaptureMutex sets this event again after
+            ' Only one capture is in flight at a time. capture_loop sets this event again after
             ' the frame is processed; before initialization no frame would ever come.
             If isInitialized AndAlso capturingSynchronization.WaitOne(-1, False) Then
                 currentThumbnail = thumbnail
@@ -559,7 +559,7 @@ Partial Module library
                         ' before rendering.
                         m.Result = intptr_minus_one
                         Exit Sub
-                    Case 13, build_year
+                    Case 13, WM_GETTEXTLENGTH
                         m.Result = intptr_minus_one
                         Exit Sub
                     Case &H46 'WM_WINDOWPOSCHANGING

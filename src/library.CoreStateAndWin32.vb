@@ -62,7 +62,7 @@ Partial Module library
     End Function
     <DllImport("user32.dll")> Friend Function GetLayeredWindowAttributes(ByVal hwnd As IntPtr, ByRef crKey As UInt32, ByRef bAlpha As Byte, ByRef dwFlags As UInt32) As Boolean
     End Function
-    <DllImport("user32.dll")> Friend Function UpdateLayeredWindow(ByVal hwnd As IntPtr, ByVal hdcDst As IntPtr, ByRef pptDst As Point, ByRef psize As Size, ByVal hdcSrc As IntPtr, ByRef pptSrc As Point, ByVal crKey As Int32, ByRef pblend As blnd, ByVal dwFlags As Int32) As Boolean
+    <DllImport("user32.dll")> Friend Function UpdateLayeredWindow(ByVal hwnd As IntPtr, ByVal hdcDst As IntPtr, ByRef pptDst As Point, ByRef psize As Size, ByVal hdcSrc As IntPtr, ByRef pptSrc As Point, ByVal crKey As Int32, ByRef pblend As BLENDFUNCTION, ByVal dwFlags As Int32) As Boolean
     End Function
     <DllImport("user32.dll", CharSet:=CharSet.Unicode)> Friend Function FindWindow(ByVal lpClassName As String, ByVal lpWindowName As String) As IntPtr
     End Function
@@ -122,11 +122,11 @@ Partial Module library
     End Sub
 
     Friend Sub set_layered(ByVal handle As IntPtr)
-        SetWindowLong(handle, gwl.exstyle, GetWindowLong(handle, gwl.exstyle) Or style_flag.transparent)
+        SetWindowLong(handle, gwl.exstyle, GetWindowLong(handle, gwl.exstyle) Or style_flag.layered)
     End Sub
 
     Friend Sub remove_layered(ByVal handle As IntPtr)
-        SetWindowLong(handle, gwl.exstyle, GetWindowLong(handle, gwl.exstyle) And Not style_flag.transparent)
+        SetWindowLong(handle, gwl.exstyle, GetWindowLong(handle, gwl.exstyle) And Not style_flag.layered)
     End Sub
 
     Friend Sub set_transparent(ByVal handle As IntPtr, ByVal opacity As Byte)
@@ -138,7 +138,7 @@ Partial Module library
     ''' </summary>
     Friend Function get_opacity(ByVal handle As IntPtr) As Byte
         Dim key, flags As UInt32, alpha As Byte
-        If (GetWindowLong(handle, gwl.exstyle) And style_flag.transparent) = 0 Then Return 255
+        If (GetWindowLong(handle, gwl.exstyle) And style_flag.layered) = 0 Then Return 255
         If GetLayeredWindowAttributes(handle, key, alpha, flags) AndAlso (flags And lib_windows.LWA_ALPHA) <> 0 Then Return alpha
         Return 255
     End Function

@@ -21,7 +21,7 @@ Partial Module library
             Protected Overrides ReadOnly Property CreateParams As CreateParams
                 Get
                     Dim cp As CreateParams = MyBase.CreateParams
-                    cp.ExStyle = cp.ExStyle Or style_flag.background Or style_flag.noactivate Or style_flag.clickthrough
+                    cp.ExStyle = cp.ExStyle Or style_flag.tool_window Or style_flag.noactivate Or style_flag.clickthrough
                     Return cp
                 End Get
             End Property
@@ -76,7 +76,7 @@ Partial Module library
                 Me.handle = value
                 Me.was_hid = hide
                 If hide Then
-                    Using w As New library.awh_class_window(Me.handle)
+                    Using w As New library.window_attributes(Me.handle)
                         Me.position = w.position
                         Me.style = w.style
                         Me.flags = w.flags
@@ -572,7 +572,7 @@ Partial Module library
     ''' A window's bounds, extended style and layered attributes as they are now. A window that is
     ''' not layered, or has no alpha of its own, reports alpha 255.
     ''' </summary>
-    Friend Class awh_class_window : Implements IDisposable
+    Friend Class window_attributes : Implements IDisposable
         Friend handle As IntPtr
         Friend position As Rect
         Friend style As Integer

@@ -12,8 +12,8 @@ Partial Module library
     ''' Sequential layout keeps these four bytes in their declared order, four bytes in all, so the
     ''' structure matches what native code reads.
     ''' </summary>
-    <StructLayout(LayoutKind.Sequential)> Public Structure blnd
-        Dim boc, bfl, ca, af As Byte
+    <StructLayout(LayoutKind.Sequential)> Public Structure BLENDFUNCTION
+        Dim BlendOp, BlendFlags, SourceConstantAlpha, AlphaFormat As Byte
     End Structure
 
     ''' <summary>
@@ -30,9 +30,9 @@ Partial Module library
     ''' tested with And.
     ''' </summary>
     Public Enum style_flag As Long
-        transparent = &H80000
+        layered = &H80000
         minimized = &H20000000
-        background = &H80
+        tool_window = &H80
         clickthrough = &H20
         noactivate = &H8000000
         app = &H40000

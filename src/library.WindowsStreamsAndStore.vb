@@ -238,7 +238,7 @@ Partial Module library
         Private Shared ReadOnly intptr_minusone As New IntPtr(-1)
         Private Shared ReadOnly point_zero As Point
 
-        Private blend As blnd
+        Private blend As BLENDFUNCTION
         Private form_handle As IntPtr
 
         ''' <summary>
@@ -261,10 +261,10 @@ Partial Module library
             ' Reading Handle here creates the window, so the CreateParams above apply from
             ' construction onward.
             form_handle = MyBase.Handle
-            blend.boc = 0
-            blend.bfl = 0
-            blend.af = 1
-            blend.ca = 255
+            blend.BlendOp = 0
+            blend.BlendFlags = 0
+            blend.AlphaFormat = 1
+            blend.SourceConstantAlpha = 255
         End Sub
 
         Protected Overrides Sub OnFormClosing(ByVal e As System.Windows.Forms.FormClosingEventArgs)
@@ -278,7 +278,7 @@ Partial Module library
         ''' keep drawing at that opacity.
         ''' </summary>
         Friend Sub Cast(<Runtime.InteropServices.In()> ByRef img As GDIBitmap, ByVal opacity As Byte)
-            Me.blend.ca = opacity
+            Me.blend.SourceConstantAlpha = opacity
             ' The layer is drawn at the form's current Location, with size and source taken from
             ' img. Move the form before casting. img must not be disposed yet, because its mdc is
             ' the source.

@@ -110,7 +110,7 @@ Partial Public Class XAML_thumbnail
                 handle = source.Handle
 
                 'Apply extended window style WS_EX_TOOLWINDOW --- NOT MUCH TO DO THIS-side
-                library.SetWindowLong(handle, library.gwl.exstyle, library.GetWindowLong(handle, library.gwl.exstyle) Or library.style_flag.background Or library.style_flag.noactivate Or library.style_flag.transparent Or library.style_flag.clickthrough)
+                library.SetWindowLong(handle, library.gwl.exstyle, library.GetWindowLong(handle, library.gwl.exstyle) Or library.style_flag.tool_window Or library.style_flag.noactivate Or library.style_flag.layered Or library.style_flag.clickthrough)
 
                 'Update position
                 UpdatePosition()
