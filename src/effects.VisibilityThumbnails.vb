@@ -285,8 +285,8 @@ Partial Module effects
         Public Overrides Sub Finalize()
             MyBase.Finalize()
 
-            effects_locks(8) -= 1
-            effects_locks(effects_types_loop) -= 1
+            effects_locks(effect_type.postpone_window_visibility_events) -= 1
+            effects_locks(effect_type.thumbnails) -= 1
 
             Try
                 ' The muxer is disposed before the thumbnails it drives. A failure while disposing

@@ -337,12 +337,12 @@ Partial Module effects
 				.Priority = ThreadPriority.Normal
 				.Start()
 			End With
-			effects_locks(animation_fps_steps) += 1
+			effects_locks(effect_type.lib_thumbnail) += 1
 			effects_locks(effect_type.postpone_start_menu_visibility_events) += 1
 		End Sub
 		Public Overrides Sub Finalize()
 			effects_locks(effect_type.postpone_start_menu_visibility_events) -= 1
-			effects_locks(animation_fps_steps) -= 1
+			effects_locks(effect_type.lib_thumbnail) -= 1
 			Try
 				lock_values.Close()
 				lock_animation.Close()
@@ -400,7 +400,7 @@ Partial Module effects
 							End With
 						Else
 							lock_values.Set()
-							Thread.Sleep(30)
+							Thread.Sleep(animation_fps_sleep)
 						End If
 					End With
 				End While
@@ -509,14 +509,14 @@ Partial Module effects
 			Me.shader = shader
 			Me.extended = extended
 			effects_locks(effect_type.postpone_window_visibility_events) += 1
-			effects_locks(animation_fps_steps) += 1
+			effects_locks(effect_type.lib_thumbnail) += 1
 			thumbnails = New ConcurrentDictionary(Of IntPtr, lib_thumbnail.thumbnail)
 			muxer = New lib_muxer_handle(AddressOf Me.muxer_changed, AddressOf Me.muxer_finished)
 		End Sub
 		Public Overrides Sub Finalize()
 			MyBase.Finalize()
 			effects_locks(effect_type.postpone_window_visibility_events) -= 1
-			effects_locks(animation_fps_steps) -= 1
+			effects_locks(effect_type.lib_thumbnail) -= 1
 			Try
 				muxer.Dispose()
 			Finally
@@ -1418,7 +1418,7 @@ Partial Module effects
 				is_animating = False
 				is_busy = False
 			End Try
-			effects_locks(effects_types_loop) -= 1
+			effects_locks(effect_type.thumbnails) -= 1
 			MyBase.Finalize()
 		End Sub
 
@@ -1428,9 +1428,9 @@ Partial Module effects
 				.Priority = ThreadPriority.Highest
 				.Start()
 			End With
-			' Takes a lock on the last slot of effects_locks (index effects_types_loop = 11).
+			' Takes a lock on the thumbnails slot of effects_locks.
 			' Finalize must release the same slot.
-			effects_locks(effects_types_loop) += 1
+			effects_locks(effect_type.thumbnails) += 1
 		End Sub
 
 	End Class
@@ -1940,12 +1940,12 @@ Partial Module effects
 
 		Public Overrides Sub Finalize()
 			clear()
-			effects_locks(effects_types_loop) -= 1
+			effects_locks(effect_type.thumbnails) -= 1
 			MyBase.Finalize()
 		End Sub
 
 		Public Sub New()
-			effects_locks(effects_types_loop) += 1
+			effects_locks(effect_type.thumbnails) += 1
 		End Sub
 
 	End Class
@@ -2299,7 +2299,7 @@ Partial Module effects
 					If opacityCurrent <> value Then
 						' The offset may be negative. Fading from 255 to 0 gives -255, and each
 						' tick sets from + curve * offset.
-						opacityOffset = (0 + (CInt(value) - CInt(opacityCurrent)))
+						opacityOffset = CInt(value) - opacityCurrent
 						animationProgress = 0
 						opacityTo = value
 						opacityFrom = opacityCurrent

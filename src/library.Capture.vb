@@ -443,7 +443,7 @@ Partial Module library
                 Get
                     Dim createParameters = MyBase.CreateParams
                     With createParameters
-                        .ExStyle = .ExStyle Or &H20 Or &H80 Or &H80000
+                        .ExStyle = .ExStyle Or style_flag.clickthrough Or style_flag.tool_window Or style_flag.layered
                         'WS_EX_TRANSPARENT Or WS_EX_TOOLWINDOW Or WS_EX_LAYERED
                         .X = areaWhite.Left
                         .Y = areaWhite.Top
@@ -474,7 +474,7 @@ Partial Module library
                 MyBase.OnHandleCreated(e)
                 handle = MyBase.Handle
                 ' Alpha 255 keeps the backdrop fully opaque.
-                SetLayeredWindowAttributes(handle, 0UI, 255, 2UI) 'Apply LWA_ALPHA to ensure the WS_EX_LAYERED window style would not cause trouble
+                SetLayeredWindowAttributes(handle, 0UI, 255, lib_windows.LWA_ALPHA) 'Apply LWA_ALPHA to ensure the WS_EX_LAYERED window style would not cause trouble
             End Sub
             Protected Overrides Sub OnShown(ByVal e As System.EventArgs)
                 MyBase.OnShown(e)
@@ -499,7 +499,7 @@ Partial Module library
                 Get
                     Dim createParameters = MyBase.CreateParams
                     With createParameters
-                        .ExStyle = .ExStyle Or &H20 Or &H80 Or &H80000
+                        .ExStyle = .ExStyle Or style_flag.clickthrough Or style_flag.tool_window Or style_flag.layered
                         'WS_EX_TRANSPARENT Or WS_EX_TOOLWINDOW Or WS_EX_LAYERED
                         .X = areaBlack.Left
                         .Y = areaBlack.Top
@@ -529,7 +529,7 @@ Partial Module library
             Protected Overrides Sub OnHandleCreated(ByVal e As System.EventArgs)
                 MyBase.OnHandleCreated(e)
                 handle = MyBase.Handle
-                SetLayeredWindowAttributes(handle, 0UI, 255, 2UI) 'Apply LWA_ALPHA to ensure the WS_EX_LAYERED window style would not cause trouble
+                SetLayeredWindowAttributes(handle, 0UI, 255, lib_windows.LWA_ALPHA) 'Apply LWA_ALPHA to ensure the WS_EX_LAYERED window style would not cause trouble
             End Sub
             Protected Overrides Sub OnShown(ByVal e As System.EventArgs)
                 MyBase.OnShown(e)
@@ -583,7 +583,7 @@ Partial Module library
                     Dim createParameters = MyBase.CreateParams
                     With createParameters
                         ' Layered, client edge, tool window and transparent, created at 8 by 8.
-                        .ExStyle = .ExStyle Or &H80000 Or &H200 Or &H80 Or &H20
+                        .ExStyle = .ExStyle Or style_flag.layered Or &H200 Or style_flag.tool_window Or style_flag.clickthrough
                         .ClassName = "Magnifier"
                         .Caption = ""
                         .X = magnifierPositionX
@@ -616,7 +616,7 @@ Partial Module library
                 MyBase.OnHandleCreated(e)
                 handle = MyBase.Handle
                 ' Alpha 0 keeps this window invisible on screen.
-                SetLayeredWindowAttributes(handle, 0UI, 0, 2UI) 'Apply LWA_ALPHA to ensure the WS_EX_LAYERED window style would not cause trouble
+                SetLayeredWindowAttributes(handle, 0UI, 0, lib_windows.LWA_ALPHA) 'Apply LWA_ALPHA to ensure the WS_EX_LAYERED window style would not cause trouble
             End Sub
             Protected Overrides Sub OnShown(ByVal e As System.EventArgs)
                 MyBase.OnShown(e)

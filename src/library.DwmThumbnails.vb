@@ -400,13 +400,13 @@ Partial Module library
                     GC.SuppressFinalize(Me)
                     Try
                         If was_hid Then
-                            ' If the captured style lacks the 524288 bit, that style is written
-                            ' back at index -20. If it has the bit, the captured layered color,
-                            ' alpha and flags are reapplied with 2UI added.
-                            If (style And 524288) <> 524288 Then
-                                SetWindowLong(handle, -20, style)
+                            ' If the captured style lacks the layered bit, that style is written
+                            ' back as the extended style. If it has the bit, the captured layered color,
+                            ' alpha and flags are reapplied with LWA_ALPHA added.
+                            If (style And style_flag.layered) <> style_flag.layered Then
+                                SetWindowLong(handle, gwl.exstyle, style)
                             Else
-                                SetLayeredWindowAttributes(handle, color, alpha, flags Or 2UI)
+                                SetLayeredWindowAttributes(handle, color, alpha, flags Or lib_windows.LWA_ALPHA)
                             End If
                         End If
                         If helper IsNot Nothing Then
@@ -467,10 +467,10 @@ Partial Module library
                     GC.SuppressFinalize(Me)
                     If was_hid Then
                         Try
-                            If (style And 524288) <> 524288 Then
-                                SetWindowLong(handle, -20, style)
+                            If (style And style_flag.layered) <> style_flag.layered Then
+                                SetWindowLong(handle, gwl.exstyle, style)
                             Else
-                                SetLayeredWindowAttributes(handle, color, alpha, flags Or 2UI)
+                                SetLayeredWindowAttributes(handle, color, alpha, flags Or lib_windows.LWA_ALPHA)
                             End If
                         Catch
                         End Try

@@ -468,10 +468,10 @@ Partial Module library
             ''' as inside.
             ''' </summary>
             Friend Function is_inside(ByRef point As Point) As Boolean
-                If CInt(point.X) < left _
-                OrElse CInt(point.Y) < top _
-                OrElse CInt(point.Y) > bottom _
-                   OrElse CInt(point.X) > right Then Return False Else Return True
+                If point.X < left _
+                OrElse point.Y < top _
+                OrElse point.Y > bottom _
+                   OrElse point.X > right Then Return False Else Return True
             End Function
 
             Friend Function is_inside(ByVal x As Integer, ByVal y As Integer) As Boolean
@@ -751,8 +751,8 @@ Partial Module library
             Try
                 Using g As Graphics = Graphics.FromHwndInternal(handle_core)
                     With g
-                        dpi_x = CDbl(.DpiX)
-                        dpi_y = CDbl(.DpiY)
+                        dpi_x = .DpiX
+                        dpi_y = .DpiY
                     End With
                 End Using
             Catch
@@ -767,12 +767,12 @@ Partial Module library
                 Case 100
                     dpi_scaleF = 1.0F
                 Case Else
-                    dpi_scaleF = CSng(dpi_scale) / 100.0F : is_dpi_scaled = True
+                    dpi_scaleF = dpi_scale / 100.0F : is_dpi_scaled = True
             End Select
             ' At 125 % the shadow is 1875 \ 100 = 18, the double 36 and the corner radius 7. At
             ' 100 % they are 15, 30 and 6.
-            shadow_size = CInt(15 * dpi_scale \ 100) : shadow_size_double = shadow_size << 1
-            window_corner_radius = CInt(6 * dpi_scale \ 100)
+            shadow_size = 15 * dpi_scale \ 100 : shadow_size_double = shadow_size << 1
+            window_corner_radius = 6 * dpi_scale \ 100
 
             ' Reads the colour without raising events during construction. The preference handler
             ' is added last, so it cannot run before these fields are set.

@@ -11,14 +11,14 @@ Namespace Shaders
     Class WindowShader : Inherits ShaderEffect
 
         ''' <summary>
-        ''' The input to the Shade Effect
+        ''' The input to the shader effect
         ''' </summary>
         ''' <remarks></remarks>
         Public Shared ReadOnly InputProperty As DependencyProperty = RegisterPixelShaderSamplerProperty("Input", GetType(WindowShader), 0)
 
 
         ''' <summary>
-        ''' The Value of the Shade Effect
+        ''' The Value of the shader effect
         ''' </summary>
         ''' <remarks></remarks>
         Public Shared ReadOnly ValueProperty As DependencyProperty = DependencyProperty.Register("Value", GetType(Double), GetType(WindowShader), New UIPropertyMetadata(0.0, PixelShaderConstantCallback(0)))
@@ -82,8 +82,8 @@ Namespace Shaders
             MyBase.New(shader)
             ' Integer sizes become doubles because shader constants are floating point, so 800
             ' becomes 800.0.
-            Me.Width = Convert.ToDouble(width)
-            Me.Height = Convert.ToDouble(height)
+            Me.Width = width
+            Me.Height = height
 
             ' Setting a property to its default 0.0 raises no change callback, so these calls push
             ' the registers even when width or height is zero.
