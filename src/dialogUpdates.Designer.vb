@@ -24,21 +24,21 @@ Partial Class dialogUpdates
     Private Sub InitializeComponent()
         Me.b1 = New System.Windows.Forms.Button
         Me.bt2 = New System.Windows.Forms.Button
-        Me.aT = New System.Windows.Forms.GroupBox
+        Me.gb1 = New System.Windows.Forms.GroupBox
         Me.lb3 = New System.Windows.Forms.Label
         Me.lb4 = New System.Windows.Forms.Label
         Me.rb3 = New System.Windows.Forms.RadioButton
         Me.rb2 = New System.Windows.Forms.RadioButton
         Me.rb1 = New System.Windows.Forms.RadioButton
-        Me.wR = New System.Windows.Forms.FlowLayoutPanel
+        Me.fp1 = New System.Windows.Forms.FlowLayoutPanel
         Me.u1 = New GalroLix.Controls.TextBoxes.TextBox
         Me.lb9 = New GalroLix.Controls.LinkLabel
         Me.u2 = New GalroLix.Controls.TextBoxes.TextBox
-        Me.tu = New GalroLix.Controls.LinkLabel
+        Me.lb10 = New GalroLix.Controls.LinkLabel
         Me.hl1 = New GalroLix.Controls.HeaderLabel
-        Me.nlni2 = New GalroLix.Controls.LineSeparator
-        Me.aT.SuspendLayout()
-        Me.wR.SuspendLayout()
+        Me.ls1 = New GalroLix.Controls.LineSeparator
+        Me.gb1.SuspendLayout()
+        Me.fp1.SuspendLayout()
         Me.SuspendLayout()
         '
         'b1
@@ -64,22 +64,22 @@ Partial Class dialogUpdates
         Me.bt2.Text = Global.GalroLix.library.get_translation("Cancel")
         Me.bt2.UseVisualStyleBackColor = True
         '
-        'aT
+        'gb1
         '
-        Me.aT.Controls.Add(Me.u1)
-        Me.aT.Controls.Add(Me.lb3)
-        Me.aT.Controls.Add(Me.lb9)
-        Me.aT.Controls.Add(Me.lb4)
-        Me.aT.Controls.Add(Me.u2)
-        Me.aT.Enabled = False
-        Me.wR.SetFlowBreak(Me.aT, True)
-        Me.aT.Location = New System.Drawing.Point(21, 55)
-        Me.aT.Margin = New System.Windows.Forms.Padding(21, 6, 3, 6)
-        Me.aT.Name = "aT"
-        Me.aT.Size = New System.Drawing.Size(580, 99)
-        Me.aT.TabIndex = 4
-        Me.aT.TabStop = False
-        Me.aT.Text = Global.GalroLix.library.get_translation("Account credentials")
+        Me.gb1.Controls.Add(Me.u1)
+        Me.gb1.Controls.Add(Me.lb3)
+        Me.gb1.Controls.Add(Me.lb9)
+        Me.gb1.Controls.Add(Me.lb4)
+        Me.gb1.Controls.Add(Me.u2)
+        Me.gb1.Enabled = False
+        Me.fp1.SetFlowBreak(Me.gb1, True)
+        Me.gb1.Location = New System.Drawing.Point(21, 55)
+        Me.gb1.Margin = New System.Windows.Forms.Padding(21, 6, 3, 6)
+        Me.gb1.Name = "gb1"
+        Me.gb1.Size = New System.Drawing.Size(580, 99)
+        Me.gb1.TabIndex = 4
+        Me.gb1.TabStop = False
+        Me.gb1.Text = Global.GalroLix.library.get_translation("Account credentials")
         '
         'lb3
         '
@@ -117,7 +117,7 @@ Partial Class dialogUpdates
         'rb2
         '
         Me.rb2.AutoSize = True
-        Me.wR.SetFlowBreak(Me.rb2, True)
+        Me.fp1.SetFlowBreak(Me.rb2, True)
         Me.rb2.Location = New System.Drawing.Point(3, 3)
         Me.rb2.Margin = New System.Windows.Forms.Padding(3, 3, 3, 6)
         Me.rb2.Name = "rb2"
@@ -139,20 +139,20 @@ Partial Class dialogUpdates
         Me.rb1.Text = Global.GalroLix.library.get_translation("Install updates automatically (recommended)")
         Me.rb1.UseVisualStyleBackColor = True
         '
-        'wR
+        'fp1
         '
-        Me.wR.Anchor = CType((((System.Windows.Forms.AnchorStyles.Top Or System.Windows.Forms.AnchorStyles.Bottom) _
+        Me.fp1.Anchor = CType((((System.Windows.Forms.AnchorStyles.Top Or System.Windows.Forms.AnchorStyles.Bottom) _
                     Or System.Windows.Forms.AnchorStyles.Left) _
                     Or System.Windows.Forms.AnchorStyles.Right), System.Windows.Forms.AnchorStyles)
-        Me.wR.Controls.Add(Me.rb2)
-        Me.wR.Controls.Add(Me.rb1)
-        Me.wR.Controls.Add(Me.tu)
-        Me.wR.Controls.Add(Me.aT)
-        Me.wR.Controls.Add(Me.rb3)
-        Me.wR.Location = New System.Drawing.Point(12, 51)
-        Me.wR.Name = "wR"
-        Me.wR.Size = New System.Drawing.Size(615, 184)
-        Me.wR.TabIndex = 101
+        Me.fp1.Controls.Add(Me.rb2)
+        Me.fp1.Controls.Add(Me.rb1)
+        Me.fp1.Controls.Add(Me.lb10)
+        Me.fp1.Controls.Add(Me.gb1)
+        Me.fp1.Controls.Add(Me.rb3)
+        Me.fp1.Location = New System.Drawing.Point(12, 51)
+        Me.fp1.Name = "fp1"
+        Me.fp1.Size = New System.Drawing.Size(615, 184)
+        Me.fp1.TabIndex = 101
         '
         'u1
         '
@@ -187,19 +187,19 @@ Partial Class dialogUpdates
         Me.u2.Cue = Global.GalroLix.library.get_translation("Password used for sign in")
         Me.u2.TabIndex = 6
         '
-        'tu
+        'lb10
         '
-        Me.tu.AutoSize = True
-        Me.tu.Dock = System.Windows.Forms.DockStyle.Left
-        Me.wR.SetFlowBreak(Me.tu, True)
-        Me.tu.ForeColor = System.Drawing.SystemColors.HotTrack
-        Me.tu.Location = New System.Drawing.Point(242, 26)
-        Me.tu.Name = "tu"
-        Me.tu.Size = New System.Drawing.Size(86, 23)
-        Me.tu.TabIndex = 9
-        Me.tu.Text = Global.GalroLix.library.get_translation("Change account")
-        Me.tu.TextAlign = System.Drawing.ContentAlignment.MiddleLeft
-        Me.tu.Visible = False
+        Me.lb10.AutoSize = True
+        Me.lb10.Dock = System.Windows.Forms.DockStyle.Left
+        Me.fp1.SetFlowBreak(Me.lb10, True)
+        Me.lb10.ForeColor = System.Drawing.SystemColors.HotTrack
+        Me.lb10.Location = New System.Drawing.Point(242, 26)
+        Me.lb10.Name = "lb10"
+        Me.lb10.Size = New System.Drawing.Size(86, 23)
+        Me.lb10.TabIndex = 9
+        Me.lb10.Text = Global.GalroLix.library.get_translation("Change account")
+        Me.lb10.TextAlign = System.Drawing.ContentAlignment.MiddleLeft
+        Me.lb10.Visible = False
         '
         'hl1
         '
@@ -212,25 +212,25 @@ Partial Class dialogUpdates
         Me.hl1.TabStop = False
         Me.hl1.Text = Global.GalroLix.library.get_translation("Choose how GalroLix updates")
         '
-        'nlni2
+        'ls1
         '
-        Me.nlni2.Anchor = CType(((System.Windows.Forms.AnchorStyles.Bottom Or System.Windows.Forms.AnchorStyles.Left) _
+        Me.ls1.Anchor = CType(((System.Windows.Forms.AnchorStyles.Bottom Or System.Windows.Forms.AnchorStyles.Left) _
                     Or System.Windows.Forms.AnchorStyles.Right), System.Windows.Forms.AnchorStyles)
-        Me.nlni2.Location = New System.Drawing.Point(0, 241)
-        Me.nlni2.MinimumSize = New System.Drawing.Size(50, 2)
-        Me.nlni2.Name = "nlni2"
-        Me.nlni2.Size = New System.Drawing.Size(627, 2)
-        Me.nlni2.TabIndex = 100
-        Me.nlni2.TabStop = False
+        Me.ls1.Location = New System.Drawing.Point(0, 241)
+        Me.ls1.MinimumSize = New System.Drawing.Size(50, 2)
+        Me.ls1.Name = "ls1"
+        Me.ls1.Size = New System.Drawing.Size(627, 2)
+        Me.ls1.TabIndex = 100
+        Me.ls1.TabStop = False
         '
         'dialogUpdates
         '
         Me.AutoScaleDimensions = New System.Drawing.SizeF(6.0!, 13.0!)
         Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font
         Me.ClientSize = New System.Drawing.Size(627, 283)
-        Me.Controls.Add(Me.wR)
+        Me.Controls.Add(Me.fp1)
         Me.Controls.Add(Me.hl1)
-        Me.Controls.Add(Me.nlni2)
+        Me.Controls.Add(Me.ls1)
         Me.Controls.Add(Me.b1)
         Me.Controls.Add(Me.bt2)
         Me.Icon = My.Resources.Resources.iconUpdate
@@ -240,17 +240,17 @@ Partial Class dialogUpdates
         Me.SizeGripStyle = System.Windows.Forms.SizeGripStyle.Hide
         Me.StartPosition = System.Windows.Forms.FormStartPosition.CenterScreen
         Me.Text = Global.GalroLix.library.get_translation("Update Options")
-        Me.aT.ResumeLayout(False)
-        Me.aT.PerformLayout()
-        Me.wR.ResumeLayout(False)
-        Me.wR.PerformLayout()
+        Me.gb1.ResumeLayout(False)
+        Me.gb1.PerformLayout()
+        Me.fp1.ResumeLayout(False)
+        Me.fp1.PerformLayout()
         Me.ResumeLayout(False)
         Me.PerformLayout()
 
     End Sub
     Friend WithEvents b1 As System.Windows.Forms.Button
     Friend WithEvents bt2 As System.Windows.Forms.Button
-    Friend nlni2 As GalroLix.Controls.LineSeparator
+    Friend ls1 As GalroLix.Controls.LineSeparator
     Friend WithEvents hl1 As GalroLix.Controls.HeaderLabel
     Friend WithEvents rb3 As System.Windows.Forms.RadioButton
     Friend WithEvents rb2 As System.Windows.Forms.RadioButton
@@ -260,8 +260,8 @@ Partial Class dialogUpdates
     Friend WithEvents lb4 As System.Windows.Forms.Label
     Friend WithEvents u2 As GalroLix.Controls.TextBoxes.TextBox
     Friend WithEvents lb9 As GalroLix.Controls.LinkLabel
-    Friend WithEvents aT As System.Windows.Forms.GroupBox
-    Friend WithEvents tu As GalroLix.Controls.LinkLabel
-    Friend WithEvents wR As System.Windows.Forms.FlowLayoutPanel
+    Friend WithEvents gb1 As System.Windows.Forms.GroupBox
+    Friend WithEvents lb10 As GalroLix.Controls.LinkLabel
+    Friend WithEvents fp1 As System.Windows.Forms.FlowLayoutPanel
 
 End Class

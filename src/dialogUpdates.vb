@@ -108,20 +108,20 @@ Public Class dialogUpdates
                 If hasAccount OrElse (.contains("nidc")) Then
                     hasAccount = True
 
-                    tu.Visible = True
-                    aT.Visible = False
+                    lb10.Visible = True
+                    gb1.Visible = False
                 End If
             Else
                 If .contains("nidc") Then
                     hasAccount = True
 
-                    tu.Visible = True
-                    aT.Visible = False
+                    lb10.Visible = True
+                    gb1.Visible = False
 
                     rb2.Checked = True
                 ElseIf hasAccount Then
-                    tu.Visible = True
-                    aT.Visible = False
+                    lb10.Visible = True
+                    gb1.Visible = False
 
                     rb1.Checked = True
                 Else
@@ -139,13 +139,13 @@ Public Class dialogUpdates
 #End Region
 
 #Region "Visual functions"
-    Private Sub ChangeAccount() Handles tu.Click
+    Private Sub ChangeAccount() Handles lb10.Click
         If hasAccount Then
             hasAccount = False
 
-            tu.Visible = False
-            aT.Visible = True
-            aT.Enabled = True
+            lb10.Visible = False
+            gb1.Visible = True
+            gb1.Enabled = True
 
             rb1.Checked = True
         End If
@@ -256,7 +256,7 @@ Public Class dialogUpdates
 
     Private Sub UpdateCredentialsState() Handles rb1.CheckedChanged
         If Not hasAccount Then
-            aT.Enabled = rb1.Checked
+            gb1.Enabled = rb1.Checked
         End If
     End Sub
 

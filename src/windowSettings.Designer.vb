@@ -24,7 +24,7 @@ Partial Class windowSettings
         Me.components = New System.ComponentModel.Container()
         Me.tt1 = New System.Windows.Forms.ToolTip(Me.components)
         Me.menu_other = New System.Windows.Forms.ContextMenu()
-        Me.menustrip_other_login = New System.Windows.Forms.MenuItem()
+        Me.menustrip_other_updates = New System.Windows.Forms.MenuItem()
         Me.pn1 = New GalroLix.Controls.Panel()
         Me.fp4 = New System.Windows.Forms.FlowLayoutPanel()
         Me.rb15 = New System.Windows.Forms.RadioButton()
@@ -42,14 +42,14 @@ Partial Class windowSettings
         Me.rb12 = New System.Windows.Forms.RadioButton()
         Me.rb19 = New System.Windows.Forms.RadioButton()
         Me.rb20 = New System.Windows.Forms.RadioButton()
-        Me.rb10 = New System.Windows.Forms.CheckBox()
+        Me.cb10 = New System.Windows.Forms.CheckBox()
         Me.ne1 = New GalroLix.Controls.InPlaceNotify()
         Me.ne2 = New GalroLix.Controls.InPlaceNotify()
         Me.gp3 = New GalroLix.Controls.GroupHeader()
         Me.fp2 = New System.Windows.Forms.FlowLayoutPanel()
         Me.rb9 = New System.Windows.Forms.RadioButton()
         Me.rb1 = New System.Windows.Forms.RadioButton()
-        Me.cb6 = New System.Windows.Forms.RadioButton()
+        Me.rb6 = New System.Windows.Forms.RadioButton()
         Me.rb5 = New System.Windows.Forms.RadioButton()
         Me.cb3 = New System.Windows.Forms.CheckBox()
         Me.cb2 = New System.Windows.Forms.CheckBox()
@@ -79,12 +79,12 @@ Partial Class windowSettings
         '
         'menu_other
         '
-        Me.menu_other.MenuItems.AddRange(New System.Windows.Forms.MenuItem() {Me.menustrip_other_login})
+        Me.menu_other.MenuItems.AddRange(New System.Windows.Forms.MenuItem() {Me.menustrip_other_updates})
         '
-        'menustrip_other_login
+        'menustrip_other_updates
         '
-        Me.menustrip_other_login.Index = 0
-        Me.menustrip_other_login.Text = library.get_translation("Update options")
+        Me.menustrip_other_updates.Index = 0
+        Me.menustrip_other_updates.Text = library.get_translation("Update options")
         '
         'pn1
         '
@@ -236,7 +236,7 @@ Partial Class windowSettings
         Me.fp3.Controls.Add(Me.rb12)
         Me.fp3.Controls.Add(Me.rb19)
         Me.fp3.Controls.Add(Me.rb20)
-        Me.fp3.Controls.Add(Me.rb10)
+        Me.fp3.Controls.Add(Me.cb10)
         Me.fp3.Dock = System.Windows.Forms.DockStyle.Top
         Me.fp3.Location = New System.Drawing.Point(10, 704)
         Me.fp3.Name = "fp3"
@@ -349,18 +349,18 @@ Partial Class windowSettings
         Me.rb20.UseMnemonic = False
         Me.rb20.UseVisualStyleBackColor = True
         '
-        'rb10
+        'cb10
         '
-        Me.rb10.Image = My.Resources.Resources.effect_puff
-        Me.rb10.ImageAlign = System.Drawing.ContentAlignment.MiddleLeft
-        Me.rb10.Location = New System.Drawing.Point(244, 215)
-        Me.rb10.Name = "rb10"
-        Me.rb10.Size = New System.Drawing.Size(235, 100)
-        Me.rb10.TabIndex = 28
-        Me.rb10.Text = library.get_translation("Close puff")
-        Me.rb10.TextImageRelation = System.Windows.Forms.TextImageRelation.ImageBeforeText
-        Me.tt1.SetToolTip(Me.rb10, library.get_translation("Displays puff cloud below cursor when window is closed") & ".")
-        Me.rb10.UseVisualStyleBackColor = True
+        Me.cb10.Image = My.Resources.Resources.effect_puff
+        Me.cb10.ImageAlign = System.Drawing.ContentAlignment.MiddleLeft
+        Me.cb10.Location = New System.Drawing.Point(244, 215)
+        Me.cb10.Name = "cb10"
+        Me.cb10.Size = New System.Drawing.Size(235, 100)
+        Me.cb10.TabIndex = 28
+        Me.cb10.Text = library.get_translation("Close puff")
+        Me.cb10.TextImageRelation = System.Windows.Forms.TextImageRelation.ImageBeforeText
+        Me.tt1.SetToolTip(Me.cb10, library.get_translation("Displays puff cloud below cursor when window is closed") & ".")
+        Me.cb10.UseVisualStyleBackColor = True
         '
         'ne1
         '
@@ -408,7 +408,7 @@ Partial Class windowSettings
         Me.fp2.AutoSize = True
         Me.fp2.Controls.Add(Me.rb9)
         Me.fp2.Controls.Add(Me.rb1)
-        Me.fp2.Controls.Add(Me.cb6)
+        Me.fp2.Controls.Add(Me.rb6)
         Me.fp2.Controls.Add(Me.rb5)
         Me.fp2.Controls.Add(Me.cb3)
         Me.fp2.Controls.Add(Me.cb2)
@@ -449,18 +449,18 @@ Partial Class windowSettings
         Me.tt1.SetToolTip(Me.rb1, library.get_translation("Fades window transparent while its moved or resized") & ".")
         Me.rb1.UseVisualStyleBackColor = True
         '
-        'cb6
+        'rb6
         '
-        Me.cb6.Image = My.Resources.Resources.effect_warp
-        Me.cb6.ImageAlign = System.Drawing.ContentAlignment.MiddleLeft
-        Me.cb6.Location = New System.Drawing.Point(485, 3)
-        Me.cb6.Name = "cb6"
-        Me.cb6.Size = New System.Drawing.Size(235, 100)
-        Me.cb6.TabIndex = 12
-        Me.cb6.Text = library.get_translation("Warp on edges")
-        Me.cb6.TextImageRelation = System.Windows.Forms.TextImageRelation.ImageBeforeText
-        Me.tt1.SetToolTip(Me.cb6, library.get_translation("Horizontally warps window to opposite screen edge when moved outside its bounds") & ".")
-        Me.cb6.UseVisualStyleBackColor = True
+        Me.rb6.Image = My.Resources.Resources.effect_warp
+        Me.rb6.ImageAlign = System.Drawing.ContentAlignment.MiddleLeft
+        Me.rb6.Location = New System.Drawing.Point(485, 3)
+        Me.rb6.Name = "rb6"
+        Me.rb6.Size = New System.Drawing.Size(235, 100)
+        Me.rb6.TabIndex = 12
+        Me.rb6.Text = library.get_translation("Warp on edges")
+        Me.rb6.TextImageRelation = System.Windows.Forms.TextImageRelation.ImageBeforeText
+        Me.tt1.SetToolTip(Me.rb6, library.get_translation("Horizontally warps window to opposite screen edge when moved outside its bounds") & ".")
+        Me.rb6.UseVisualStyleBackColor = True
         '
         'rb5
         '
@@ -755,7 +755,7 @@ Partial Class windowSettings
     Friend WithEvents fp3 As System.Windows.Forms.FlowLayoutPanel
     Friend WithEvents pn1 As GalroLix.Controls.Panel
     Friend WithEvents tt1 As System.Windows.Forms.ToolTip
-    Friend WithEvents cb6 As System.Windows.Forms.RadioButton
+    Friend WithEvents rb6 As System.Windows.Forms.RadioButton
     Friend WithEvents gp1 As GalroLix.Controls.GroupHeader
     Friend WithEvents gp3 As GalroLix.Controls.GroupHeader
     Friend WithEvents gp2 As GalroLix.Controls.GroupHeader
@@ -765,8 +765,8 @@ Partial Class windowSettings
     Friend WithEvents b_help As System.Windows.Forms.ToolStripButton
     Friend WithEvents pb1 As GalroLix.Controls.ToolStripProgressBar
     Friend WithEvents pb2 As System.Windows.Forms.ToolStripProgressBar
-    Friend WithEvents menustrip_other_login As System.Windows.Forms.MenuItem
-    Friend WithEvents rb10 As System.Windows.Forms.CheckBox
+    Friend WithEvents menustrip_other_updates As System.Windows.Forms.MenuItem
+    Friend WithEvents cb10 As System.Windows.Forms.CheckBox
     Friend WithEvents ne1 As GalroLix.Controls.InPlaceNotify
     Friend WithEvents ne2 As GalroLix.Controls.InPlaceNotify
     Friend WithEvents rb11 As System.Windows.Forms.RadioButton

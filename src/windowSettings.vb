@@ -62,7 +62,7 @@ Partial Public Class windowSettings
                         ne2.Visible = False
                         ' Warp and jelly windows come back only where keep momentum and transparent
                         ' inactive leave them free.
-                        cb6.Enabled = Not cb3.Checked
+                        rb6.Enabled = Not cb3.Checked
                         rb5.Enabled = Not rb2.Checked
                         ne3.Visible = False
                         ne4.Visible = Not library.lib_system_related.v_nt62p
@@ -82,8 +82,8 @@ Partial Public Class windowSettings
                         rb20.Enabled = False
                         rb7.Enabled = False
                         fp4.Enabled = False
-                        cb6.Checked = False
-                        cb6.Enabled = False
+                        rb6.Checked = False
+                        rb6.Enabled = False
                         rb5.Enabled = False
                         rb5.Checked = False
                         rb11.Checked = False
@@ -107,7 +107,7 @@ Partial Public Class windowSettings
 
                         gp2.Counter = 4
                         ' Headers count usable effects. Without DWM, fp3 keeps only close puff
-                        ' (rb10), hence 1, and the start-menu group keeps none.
+                        ' (cb10), hence 1, and the start-menu group keeps none.
                         gp3.Counter = 1
                         gp4.Counter = 0
                     End If
@@ -138,7 +138,7 @@ Partial Public Class windowSettings
                     cb3.Checked = False
                     ' cb3_CheckedChanged is held off by working, so warp, which a checked cb3 had
                     ' disabled, is enabled here.
-                    cb6.Enabled = Not wasnt_dwm
+                    rb6.Enabled = Not wasnt_dwm
 
                     If rb2.Checked Then rb8.Checked = True
                     rb2.Enabled = False
@@ -174,16 +174,16 @@ Partial Public Class windowSettings
     End Sub
 
     ''' <summary>
-    ''' Warp (cb6) and keep momentum (cb3) exclude each other: checking one clears and disables the
-    ''' other. cb6 is a RadioButton, grouped with rb9, rb1 and rb5 in fp2, so a checked cb3 moves
+    ''' Warp (rb6) and keep momentum (cb3) exclude each other: checking one clears and disables the
+    ''' other. rb6 is a RadioButton, grouped with rb9, rb1 and rb5 in fp2, so a checked cb3 moves
     ''' that group to rb9.
     ''' </summary>
-    Private Sub cb6_CheckedChanged()
+    Private Sub rb6_CheckedChanged()
         If working = False Then
             working = True
             Dim _enabled As Boolean
             Try
-                _enabled = cb6.Checked = False
+                _enabled = rb6.Checked = False
 
                 If _enabled = False Then
                     cb3.Checked = False
@@ -203,11 +203,11 @@ Partial Public Class windowSettings
             Try
                 _enabled = cb3.Checked = False
 
-                If _enabled = False AndAlso cb6.Checked Then
+                If _enabled = False AndAlso rb6.Checked Then
                     rb9.Checked = True
                 End If
-                ' Without DWM thumbnails cb6 stays disabled, as update_dwm left it.
-                cb6.Enabled = _enabled AndAlso Not wasnt_dwm
+                ' Without DWM thumbnails rb6 stays disabled, as update_dwm left it.
+                rb6.Enabled = _enabled AndAlso Not wasnt_dwm
             Finally
                 working = False
                 _enabled = Nothing
@@ -218,14 +218,14 @@ Partial Public Class windowSettings
     Private Sub watch_for_restricted_combinations()
         AddHandler rb2.CheckedChanged, AddressOf rb2_CheckedChanged
         AddHandler cb3.CheckedChanged, AddressOf cb3_CheckedChanged
-        AddHandler cb6.CheckedChanged, AddressOf cb6_CheckedChanged
+        AddHandler rb6.CheckedChanged, AddressOf rb6_CheckedChanged
         AddHandler rb5.CheckedChanged, AddressOf rb5_CheckedChanged
     End Sub
 
     Private Sub unwatch_for_restricted_combinations()
         RemoveHandler rb2.CheckedChanged, AddressOf rb2_CheckedChanged
         RemoveHandler cb3.CheckedChanged, AddressOf cb3_CheckedChanged
-        RemoveHandler cb6.CheckedChanged, AddressOf cb6_CheckedChanged
+        RemoveHandler rb6.CheckedChanged, AddressOf rb6_CheckedChanged
         RemoveHandler rb5.CheckedChanged, AddressOf rb5_CheckedChanged
     End Sub
 
@@ -288,13 +288,13 @@ Partial Public Class windowSettings
                 If loaded.Contains(effects.effects_available.move_and_resize_kinetic) Then cb3.Checked = True
                 If loaded.Contains(effects.effects_available.move_and_resize_kinesis) Then cb2.Checked = True
                 If loaded.Contains(effects.effects_available.move_and_resize_pixidust) Then cb1.Checked = True
-                If loaded.Contains(effects.effects_available.visibility_close_puff) Then rb10.Checked = True
+                If loaded.Contains(effects.effects_available.visibility_close_puff) Then cb10.Checked = True
 
                 ' Same split as when saving: stored DWM-only effects stay unchecked while
                 ' thumbnails are unavailable. If "ef" is absent, the designer defaults stay.
                 If library.lib_system_related.is_dwm_thumbnails Then
                     If loaded.Contains(effects.effects_available.move_and_resize_jelly_windows) Then rb5.Checked = True
-                    If loaded.Contains(effects.effects_available.move_and_resize_warp) Then cb6.Checked = True
+                    If loaded.Contains(effects.effects_available.move_and_resize_warp) Then rb6.Checked = True
                     If loaded.Contains(effects.effects_available.visibility_fade_fold) Then rb11.Checked = True
                     If loaded.Contains(effects.effects_available.visibility_fade_jellify) Then rb12.Checked = True
                     If loaded.Contains(effects.effects_available.visibility_fade_liquify) Then rb13.Checked = True
@@ -315,44 +315,44 @@ Partial Public Class windowSettings
     End Sub
 
     Private Sub save_loaded_effects()
-        Dim _d As New System.Collections.Generic.List(Of effects.effects_available)
+        Dim _chosen As New System.Collections.Generic.List(Of effects.effects_available)
         working = True
 
         Dim _loaded As effects.effects_available()
         Try
             pn1.Enabled = False
 
-            If rb2.Checked Then _d.Add(effects.effects_available.being_activated_fade_inactive)
-            If rb3.Checked Then _d.Add(effects.effects_available.being_activated_focus)
-            If cb5.Checked Then _d.Add(effects.effects_available.being_activated_bounce)
-            If cb4.Checked Then _d.Add(effects.effects_available.being_activated_window_shift)
-            If rb1.Checked Then _d.Add(effects.effects_available.move_and_resize_fade)
-            If cb3.Checked Then _d.Add(effects.effects_available.move_and_resize_kinetic)
-            If cb2.Checked Then _d.Add(effects.effects_available.move_and_resize_kinesis)
-            If cb1.Checked Then _d.Add(effects.effects_available.move_and_resize_pixidust)
-            If rb10.Checked Then _d.Add(effects.effects_available.visibility_close_puff)
+            If rb2.Checked Then _chosen.Add(effects.effects_available.being_activated_fade_inactive)
+            If rb3.Checked Then _chosen.Add(effects.effects_available.being_activated_focus)
+            If cb5.Checked Then _chosen.Add(effects.effects_available.being_activated_bounce)
+            If cb4.Checked Then _chosen.Add(effects.effects_available.being_activated_window_shift)
+            If rb1.Checked Then _chosen.Add(effects.effects_available.move_and_resize_fade)
+            If cb3.Checked Then _chosen.Add(effects.effects_available.move_and_resize_kinetic)
+            If cb2.Checked Then _chosen.Add(effects.effects_available.move_and_resize_kinesis)
+            If cb1.Checked Then _chosen.Add(effects.effects_available.move_and_resize_pixidust)
+            If cb10.Checked Then _chosen.Add(effects.effects_available.visibility_close_puff)
 
             ' DWM-only effects are stored only while thumbnails are available, so without DWM they
             ' are left out even if checked.
             If library.lib_system_related.is_dwm_thumbnails Then
-                If rb5.Checked Then _d.Add(effects.effects_available.move_and_resize_jelly_windows)
-                If cb6.Checked Then _d.Add(effects.effects_available.move_and_resize_warp)
-                If rb11.Checked Then _d.Add(effects.effects_available.visibility_fade_fold)
-                If rb12.Checked Then _d.Add(effects.effects_available.visibility_fade_jellify)
-                If rb13.Checked Then _d.Add(effects.effects_available.visibility_fade_liquify)
-                If rb14.Checked Then _d.Add(effects.effects_available.visibility_fade_twirl)
-                If rb19.Checked Then _d.Add(effects.effects_available.visibility_fade_aurora)
-                If rb20.Checked Then _d.Add(effects.effects_available.visibility_fade_shuffle)
+                If rb5.Checked Then _chosen.Add(effects.effects_available.move_and_resize_jelly_windows)
+                If rb6.Checked Then _chosen.Add(effects.effects_available.move_and_resize_warp)
+                If rb11.Checked Then _chosen.Add(effects.effects_available.visibility_fade_fold)
+                If rb12.Checked Then _chosen.Add(effects.effects_available.visibility_fade_jellify)
+                If rb13.Checked Then _chosen.Add(effects.effects_available.visibility_fade_liquify)
+                If rb14.Checked Then _chosen.Add(effects.effects_available.visibility_fade_twirl)
+                If rb19.Checked Then _chosen.Add(effects.effects_available.visibility_fade_aurora)
+                If rb20.Checked Then _chosen.Add(effects.effects_available.visibility_fade_shuffle)
 
-                If rb16.Checked Then _d.Add(effects.effects_available.start_menu_fold)
-                If rb17.Checked Then _d.Add(effects.effects_available.start_menu_jellify)
-                If rb18.Checked Then _d.Add(effects.effects_available.start_menu_aurora)
+                If rb16.Checked Then _chosen.Add(effects.effects_available.start_menu_fold)
+                If rb17.Checked Then _chosen.Add(effects.effects_available.start_menu_jellify)
+                If rb18.Checked Then _chosen.Add(effects.effects_available.start_menu_aurora)
             End If
 
             ' With no effect chosen the "ef" entry is dropped instead of storing an empty array.
             ' Position and database are then written only when drop returns True. load_effects
             ' runs in both branches.
-            If _d.Count = 0 Then
+            If _chosen.Count = 0 Then
                 If library.database.drop("ef") Then
                     If had_position_changed Then
                         had_position_changed = False
@@ -362,7 +362,7 @@ Partial Public Class windowSettings
                     library.database.save()
                 End If
             Else
-                _loaded = _d.ToArray
+                _loaded = _chosen.ToArray
                 If had_position_changed Then
                     had_position_changed = False
                     library.database.set("ws", WindowState = FormWindowState.Normal)
@@ -374,7 +374,7 @@ Partial Public Class windowSettings
             library.sharedContext.load_effects()
         Catch
         Finally
-            _d = Nothing
+            _chosen = Nothing
             _loaded = Nothing
         End Try
     End Sub
@@ -649,7 +649,7 @@ Partial Public Class windowSettings
         MyBase.WndProc(m)
     End Sub 'Memorize windowstate
 
-    Private Sub menustrip_other_login_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles menustrip_other_login.Click
+    Private Sub menustrip_other_updates_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles menustrip_other_updates.Click
 
         Using updatesWindow As New dialogUpdates : updatesWindow.ShowDialog() : End Using
     End Sub
@@ -684,38 +684,38 @@ Partial Public Class windowSettings
     ''' result is True when at least one other control was unchecked.
     ''' </summary>
     Private Function disable_all_effects(ByVal panel As Control) As Boolean
-        Dim _f, _r As Boolean
+        Dim _none_skipped, _unchecked As Boolean
         Try
             For Each _ctl As System.Windows.Forms.Control In panel.Controls
                 If TypeOf _ctl Is RadioButton Then
                     With CType(_ctl, RadioButton)
-                        If _f Then
+                        If _none_skipped Then
                             If .Checked Then
                                 .Checked = False
-                                _r = True
+                                _unchecked = True
                             End If
                         Else
-                            _f = True
+                            _none_skipped = True
                         End If
                     End With
                 ElseIf TypeOf _ctl Is CheckBox Then
                     With CType(_ctl, CheckBox)
-                        If _f Then
+                        If _none_skipped Then
                             If .Checked Then
                                 .Checked = False
-                                _r = True
+                                _unchecked = True
                             End If
                         Else
-                            _f = True
+                            _none_skipped = True
                         End If
                     End With
                 End If
             Next
 
-            Return _r
+            Return _unchecked
         Catch
         Finally
-            _r = Nothing
+            _unchecked = Nothing
         End Try
         Return False
     End Function
@@ -737,7 +737,7 @@ Partial Public Class windowSettings
                 ' run now to enable again what the cleared effects had disabled.
                 rb5_CheckedChanged()
                 rb2_CheckedChanged()
-                cb6_CheckedChanged()
+                rb6_CheckedChanged()
                 cb3_CheckedChanged()
 
                 rb7.Checked = True

@@ -149,7 +149,7 @@ Public Class SettingsRestrictionTests
         Dim settings As windowSettings = Nothing
         Try
             settings = open(True, effects_available.move_and_resize_kinetic)
-            settings.cb6.Checked = True
+            settings.rb6.Checked = True
             Assert.False(settings.cb3.Checked)
             Assert.False(settings.cb3.Enabled)
             close(settings)
@@ -157,8 +157,8 @@ Public Class SettingsRestrictionTests
             settings = open(True, effects_available.move_and_resize_warp)
             settings.cb3.Checked = True
             Assert.True(settings.rb9.Checked)
-            Assert.False(settings.cb6.Checked)
-            Assert.False(settings.cb6.Enabled)
+            Assert.False(settings.rb6.Checked)
+            Assert.False(settings.rb6.Enabled)
             close(settings)
 
             settings = open(True, effects_available.move_and_resize_jelly_windows)
@@ -177,11 +177,11 @@ Public Class SettingsRestrictionTests
             ' Jelly windows clears keep momentum, which had disabled warp.
             settings.cb3.Checked = True
             settings.rb5.Checked = True
-            Assert.True(settings.cb6.Enabled)
+            Assert.True(settings.rb6.Enabled)
             settings.b_toggleoff.PerformClick()
             Assert.False(settings.rb5.Checked)
             Assert.True(settings.cb2.Enabled AndAlso settings.cb3.Enabled AndAlso settings.rb2.Enabled)
-            settings.cb6.Checked = True
+            settings.rb6.Checked = True
             settings.b_toggleoff.PerformClick()
             Assert.True(settings.cb3.Enabled)
         Finally
@@ -198,7 +198,7 @@ Public Class SettingsRestrictionTests
             settings.rb8.Checked = True
             settings.cb3.Checked = True
             settings.cb3.Checked = False
-            Assert.False(settings.rb5.Enabled OrElse settings.cb6.Enabled)
+            Assert.False(settings.rb5.Enabled OrElse settings.rb6.Enabled)
             Assert.True(settings.ne3.Visible)
 
             ' On Windows a colorization or blur change calls update_dwm once thumbnails are back.
@@ -208,7 +208,7 @@ Public Class SettingsRestrictionTests
             Assert.False(settings.ne3.Visible)
             Assert.True(settings.ne4.Visible)
             Assert.True(settings.rb5.Enabled)
-            Assert.False(settings.cb6.Enabled)
+            Assert.False(settings.rb6.Enabled)
         Finally
             close(settings)
         End Try

@@ -16,7 +16,7 @@ Friend Class NotifyIcon
         ToolTipText As String,
         message As Integer,
         disposed As Boolean,
-        aid As Integer
+        balloon_id As Integer
 
     ''' <summary>
     ''' Every instance uses this id, so two instances on one parent window address the same icon.
@@ -159,12 +159,12 @@ Friend Class NotifyIcon
     ''' (&amp;H405), WM_RBUTTONUP (&amp;H205) and WM_LBUTTONDOWN (&amp;H201). Anything else is
     ''' ignored.
     ''' </summary>
-    Friend Sub WndProc(ByRef wPr As IntPtr, ByRef lPr As IntPtr)
-        Select Case (lPr.ToInt32 And &HFFFF)
+    Friend Sub WndProc(ByRef wParam As IntPtr, ByRef lParam As IntPtr)
+        Select Case (lParam.ToInt32 And &HFFFF)
             Case &H404 : RaiseEvent BalloonClosed()
-            ' aid holds the id from the latest Show, so a click on an older balloon reports the
+            ' balloon_id holds the id from the latest Show, so a click on an older balloon reports the
             ' newer id.
-            Case &H405 : RaiseEvent BalloonClicked(aid)
+            Case &H405 : RaiseEvent BalloonClicked(balloon_id)
             Case &H205 : RaiseEvent RightClicked()
             Case &H201 : RaiseEvent LeftClicked()
         End Select
@@ -329,14 +329,14 @@ Friend Class NotifyIcon
     ''' Shows a balloon using NIM_MODIFY with NIF_INFO (16), and the V4 path also sets NIF_SHOWTIP
     ''' (128). dwInfoFlags 4 is NIIF_USER and 16 is NIIF_NOSOUND, while 32 requests a large icon
     ''' when v_nt61p holds. The call is asynchronous. A Nothing icon throws inside the Try, so no
-    ''' balloon appears, though aid has already changed.
+    ''' balloon appears, though balloon_id has already changed.
     ''' </summary>
     Friend Sub Show(ByVal title As String, ByVal description As String, ByRef icon As Icon, ByVal id As Int32)
         If library.lib_system_related.v_nt6p = True Then
             Dim nid_v4 As New notify_icon_dataV4
             With nid_v4
                 Try
-                    aid = id
+                    balloon_id = id
                     .title = title
                     .hnd = parent
                     .clbck = Convert.ToUInt32(message)
@@ -358,7 +358,7 @@ Friend Class NotifyIcon
             Dim nid As New notify_icon_data
             With nid
                 Try
-                    aid = id
+                    balloon_id = id
                     ' On the older layout the balloon image goes in the icon field. The V4 path
                     ' uses iconBalloon instead.
                     .icon = icon.Handle
@@ -385,7 +385,7 @@ Friend Class NotifyIcon
             Dim nid_v4 As New notify_icon_dataV4
             With nid_v4
                 Try
-                    aid = id
+                    balloon_id = id
                     .title = title
                     .hnd = parent
                     .clbck = Convert.ToUInt32(message)
@@ -406,7 +406,7 @@ Friend Class NotifyIcon
             Dim nid As New notify_icon_data
             With nid
                 Try
-                    aid = id
+                    balloon_id = id
                     .title = title
                     .hnd = parent
                     .clbck = Convert.ToUInt32(message)

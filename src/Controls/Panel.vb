@@ -53,21 +53,21 @@ Friend Class Panel
 
         MyBase.OnSystemColorsChanged(e)
 
-        Dim b_ As Boolean
+        Dim themed As Boolean
 
         Try
 
-            b_ = Application.RenderWithVisualStyles
+            themed = Application.RenderWithVisualStyles
 
             ' Reapplied when theming flips, and on every colour change while unthemed, so the
             ' classic colours track the system.
-            If Not b_.Equals(is_themed) OrElse is_themed = False Then
-                is_themed = b_
+            If Not themed.Equals(is_themed) OrElse is_themed = False Then
+                is_themed = themed
                 UpdateLook()
             End If
 
         Catch : Finally
-            b_ = Nothing
+            themed = Nothing
         End Try
 
     End Sub

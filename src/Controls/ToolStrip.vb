@@ -58,21 +58,21 @@ Friend Class ToolStrip
 
         MyBase.OnSystemColorsChanged(e)
 
-        Dim b_ As Boolean
+        Dim themed As Boolean
 
         Try
 
-            b_ = Application.RenderWithVisualStyles
+            themed = Application.RenderWithVisualStyles
 
             ' The renderer is rebuilt when theming turns on or off. While unthemed, it is also
             ' rebuilt on every colour change.
-            If Not b_.Equals(is_themed) OrElse is_themed = False Then
-                is_themed = b_
+            If Not themed.Equals(is_themed) OrElse is_themed = False Then
+                is_themed = themed
                 UpdateLook()
             End If
 
         Catch : Finally
-            b_ = Nothing
+            themed = Nothing
         End Try
 
     End Sub

@@ -29,11 +29,11 @@ Friend Class ToolStripGeometricSystemRenderer
 
     Protected Overrides Sub OnRenderItemText(ByVal e As System.Windows.Forms.ToolStripItemTextRenderEventArgs)
 
-        Dim p As Boolean
+        Dim pressed As Boolean
 
         Try
 
-            p = e.Item.Pressed
+            pressed = e.Item.Pressed
 
             ' The "»" overflow text is drawn centred in font_more, with its top at s2, or at s3
             ' while pressed. The measured Single height is rounded into the Integer rectangle.
@@ -42,7 +42,7 @@ Friend Class ToolStripGeometricSystemRenderer
                 Dim pg = e.Graphics,
                     y As Integer
 
-                If p = False Then y = DPI_variables.s2 Else y = DPI_variables.s3
+                If pressed = False Then y = DPI_variables.s2 Else y = DPI_variables.s3
 
                 Dim sz As SizeF
 
@@ -58,7 +58,7 @@ Friend Class ToolStripGeometricSystemRenderer
 
                 pg = Nothing
 
-            ElseIf p = True Then
+            ElseIf pressed = True Then
 
                 ' Other pressed items drop their text by s1 so they look pushed in.
                 With e.TextRectangle
@@ -67,7 +67,7 @@ Friend Class ToolStripGeometricSystemRenderer
 
             End If
 
-        Finally : p = Nothing : End Try
+        Finally : pressed = Nothing : End Try
 
         MyBase.OnRenderItemText(e)
 
