@@ -10,8 +10,7 @@ Public Class windowLicense
         If m.Msg = WM_SETCURSOR Then
             Const IDC_ARROW As Integer = 32512
             Try
-            Dim cur As IntPtr = library.LoadCursor(IntPtr.Zero, IDC_ARROW)
-            library.SetCursor(cur)
+            library.SetCursor(library.LoadCursor(IntPtr.Zero, IDC_ARROW))
             Catch
             End Try
             m.Result = IntPtr.Zero

@@ -318,7 +318,6 @@ Partial Public Class windowSettings
         Dim _chosen As New System.Collections.Generic.List(Of effects.effects_available)
         working = True
 
-        Dim _loaded As effects.effects_available()
         Try
             pn1.Enabled = False
 
@@ -362,20 +361,18 @@ Partial Public Class windowSettings
                     library.database.save()
                 End If
             Else
-                _loaded = _chosen.ToArray
                 If had_position_changed Then
                     had_position_changed = False
                     library.database.set("ws", WindowState = FormWindowState.Normal)
                     library.database.set("sw", Bounds)
                 End If
-                library.database.set("ef", _loaded)
+                library.database.set("ef", _chosen.ToArray)
                 library.database.save()
             End If
             library.sharedContext.load_effects()
         Catch
         Finally
             _chosen = Nothing
-            _loaded = Nothing
         End Try
     End Sub
 
@@ -464,8 +461,6 @@ Partial Public Class windowSettings
                 If is_thread = False Then 'no progress thread runs yet, so start a new one
                     is_thread = True
 
-                    Dim _thread As Threading.Thread
-
                     With pb1
                         .Maximum = total_ticks
                         .SetProgressState(GalroLix.Controls.ToolStripProgressBar.state.normal_green)
@@ -486,9 +481,7 @@ Partial Public Class windowSettings
                         pb2.Visible = True
                     End If
 
-                    _thread = New Threading.Thread(AddressOf progress_thread)
-
-                    With _thread
+                    With New Threading.Thread(AddressOf progress_thread)
                         ' As a background thread it never keeps the process alive once the
                         ' foreground threads end.
                         .IsBackground = True

@@ -46,9 +46,7 @@ Friend Class ContextMenu
 
     Private Sub set_bitmaps(ByVal menu_handle As IntPtr, ByRef MenuItems As Menu.MenuItemCollection)
 
-        Dim MI = MenuItems
-
-        If MI.Count Then
+        If MenuItems.Count Then
 
             For Each item As System.Windows.Forms.MenuItem In MenuItems
                 If TypeOf item Is MenuItem Then
@@ -65,8 +63,6 @@ Friend Class ContextMenu
             Next
 
         End If
-
-        MI = Nothing
 
     End Sub
 

@@ -194,7 +194,7 @@ Namespace Controls
                                     ' stays 0, so the line spans the full width.
                                     If Not String.IsNullOrEmpty(display_text) Then
                                         If Me.is_showing_counter Then
-                                            display_text &= " (" & CStr(Me.value_counter) & ")"
+                                            display_text &= " (" & Me.value_counter & ")"
                                         End If
 
                                         text_area_size = .MeasureString(display_text, header_font, drawing_area.Size, string_format)
@@ -233,7 +233,7 @@ Namespace Controls
                                 Else
                                     If Not String.IsNullOrEmpty(display_text) Then
                                         If Me.is_showing_counter Then
-                                            display_text &= " (" & CStr(Me.value_counter) & ")"
+                                            display_text &= " (" & Me.value_counter & ")"
                                         End If
 
                                         text_area_size = .MeasureString(display_text, header_font, drawing_area.Size, string_format)
@@ -278,13 +278,11 @@ Namespace Controls
                 Me.Regen()
             End If
 
-            Dim canvas As Graphics = e.Graphics
-
             Me.clip = e.ClipRectangle
 
             ' The cache is the size of the control, so the clip rectangle is both the source and
             ' the destination. Only the invalidated part is copied.
-            canvas.DrawImage(rendered_image, clip, clip, GraphicsUnit.Pixel)
+            e.Graphics.DrawImage(rendered_image, clip, clip, GraphicsUnit.Pixel)
 
             Me.clip = Nothing
         End Sub

@@ -116,14 +116,12 @@ Friend Class NotifyIcon
     ''' threads do not keep the process alive.
     ''' </summary>
     Private Shared Sub ShellNotifyIconAsync(ByRef m As Int32, ByRef d As notify_icon_data)
-        Dim ParameterizedThreadStart = New ParameterizedThreadStart(AddressOf ShellNotifyIconAsyncThread)
-        With New Thread(ParameterizedThreadStart)
+        With New Thread(New ParameterizedThreadStart(AddressOf ShellNotifyIconAsyncThread))
             .IsBackground = True
             .Priority = ThreadPriority.Lowest
             .SetApartmentState(ApartmentState.STA)
             .Start(New ShellNotifyIconAsync_data(m, d))
         End With
-        ParameterizedThreadStart = Nothing
     End Sub
 
     Private Structure ShellNotifyIconAsyncV4_data
@@ -136,14 +134,12 @@ Friend Class NotifyIcon
     End Structure
 
     Private Shared Sub ShellNotifyIconV4Async(ByRef m As Int32, ByRef d As notify_icon_dataV4)
-        Dim ParameterizedThreadStart = New ParameterizedThreadStart(AddressOf ShellNotifyIconAsyncV4Thread)
-        With New Thread(ParameterizedThreadStart)
+        With New Thread(New ParameterizedThreadStart(AddressOf ShellNotifyIconAsyncV4Thread))
             .IsBackground = True
             .Priority = ThreadPriority.Lowest
             .SetApartmentState(ApartmentState.STA)
             .Start(New ShellNotifyIconAsyncV4_data(m, d))
         End With
-        ParameterizedThreadStart = Nothing
     End Sub
 
     Private Shared Sub ShellNotifyIconAsyncThread(ByVal d As ShellNotifyIconAsync_data)

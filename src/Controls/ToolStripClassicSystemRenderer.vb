@@ -33,13 +33,12 @@ Namespace Controls
                 ' The "»" rectangle's top is s4 minus s1, or s4 when pressed, and uses the shared
                 ' font_more.
                 If e.Text = "»" Then
-                    Dim g As Graphics = e.Graphics
                     Dim y As Integer = -DPI_variables.s1
                     If pressed Then y += DPI_variables.s1
                     'Get the size needed for the string
                     Dim text_size As SizeF
 
-                    text_size = g.MeasureString("»", DPI_variables.font_more, e.TextFormat)
+                    text_size = e.Graphics.MeasureString("»", DPI_variables.font_more, e.TextFormat)
 
                     Dim text_rectangle As Rectangle = e.TextRectangle
                     e.TextRectangle = New Rectangle(text_rectangle.Left, y + DPI_variables.s4, text_rectangle.Width, CInt(text_size.Height))

@@ -39,8 +39,7 @@ Friend Class ToolStripGeometricSystemRenderer
             ' while pressed. The measured Single height is rounded into the Integer rectangle.
             If e.Text = "»" Then
 
-                Dim pg = e.Graphics,
-                    y As Integer
+                Dim y As Integer
 
                 If pressed = False Then y = DPI_variables.s2 Else y = DPI_variables.s3
 
@@ -48,15 +47,13 @@ Friend Class ToolStripGeometricSystemRenderer
 
                 Try
 
-                    sz = pg.MeasureString("»", DPI_variables.font_more, e.TextFormat)
+                    sz = e.Graphics.MeasureString("»", DPI_variables.font_more, e.TextFormat)
                     Dim r = e.TextRectangle
                     e.TextRectangle = New Rectangle(r.Left + DPI_variables.s2, y, r.Width, sz.Height)
                     e.TextFont = DPI_variables.font_more
                     e.TextFormat = TextFormatFlags.VerticalCenter Or TextFormatFlags.HorizontalCenter
 
                 Finally : sz = Nothing : y = Nothing : End Try
-
-                pg = Nothing
 
             ElseIf pressed = True Then
 

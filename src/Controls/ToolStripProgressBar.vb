@@ -187,9 +187,7 @@ Namespace Controls
 
             Me.clip = e.ClipRectangle
 
-            Dim canvas As Graphics = e.Graphics
-
-            canvas.DrawImage(Me.rendered_image, Me.clip, Me.clip, GraphicsUnit.Pixel)
+            e.Graphics.DrawImage(Me.rendered_image, Me.clip, Me.clip, GraphicsUnit.Pixel)
 
             Me.clip = Nothing
         End Sub

@@ -127,7 +127,6 @@ Namespace Controls
                 ' The "»" overflow text is redrawn centred in the larger font_more. Pressing moves
                 ' it down by s1.
                 If e.Text = "»" Then
-                    Dim g As Graphics = e.Graphics
                     Dim y As Integer = -DPI_variables.s1
                     If pressed Then y += DPI_variables.s1
                     'Get the size needed for the string
@@ -135,7 +134,7 @@ Namespace Controls
 
                     ' font_more is shared by all instances, so its use here is serialised.
                     SyncLock font_more
-                        text_size = g.MeasureString("»", font_more, e.TextFormat)
+                        text_size = e.Graphics.MeasureString("»", font_more, e.TextFormat)
 
                         Dim text_rectangle As Rectangle = e.TextRectangle
                         e.TextRectangle = New Rectangle(text_rectangle.Left + DPI_variables.s1, y + DPI_variables.s1, text_rectangle.Width, CInt(text_size.Height))

@@ -29,13 +29,12 @@ Friend Module TextBoxes
     ''' Failures are swallowed and leave no hint.
     ''' </summary>
     Private Sub SetCueBanner(ByVal handle As IntPtr, ByVal s As String)
-        Dim wParam As IntPtr = Nothing
         Dim lParam As IntPtr = IntPtr.Zero
 
         Try
             lParam = Marshal.StringToHGlobalUni(s)
             Try
-                library.SendMessage(handle, &H1501, wParam, lParam)
+                library.SendMessage(handle, &H1501, IntPtr.Zero, lParam)
             Finally
                 ' SendMessage returns only after the edit has read the text, so freeing here comes
                 ' in time.
@@ -47,7 +46,7 @@ Friend Module TextBoxes
 
     Private Sub HideBalloon(ByVal handle As IntPtr)
         Try
-            library.SendMessage(handle, &H1504, CType(0, IntPtr), CType(0, IntPtr))
+            library.SendMessage(handle, &H1504, IntPtr.Zero, IntPtr.Zero)
         Catch
         End Try
     End Sub
@@ -69,7 +68,7 @@ Friend Module TextBoxes
                 ' This send is synchronous, so the buffer is read before the Finally frees it. Any
                 ' failure just shows no balloon.
                 Try
-                    library.SendMessage(handle, &H1503, CType(0, IntPtr), lParam)
+                    library.SendMessage(handle, &H1503, IntPtr.Zero, lParam)
                 Finally
                     ' Frees the title and text strings that StructureToPtr copied out.
                     Marshal.DestroyStructure(lParam, GetType(EditBalloonTip))
